@@ -46,7 +46,7 @@ Public Class CommandsAndSettings
 
         ' Any environment value other than "ACAD" or "C3D" leaves the environment-specific
         ' tooltips empty and the TIN button in its designer state.
-        Select Case environment
+        Select Case Initialization.environment
             Case "ACAD"
                 AutoXYZDropDownButton.Text = "Автоматическая обработка отклонений в плане и по высоте," _
                     & vbCrLf & "с указанием слоёв с проектными и фактическими точками."

@@ -325,4 +325,23 @@ Public Class DatabaseRequests
             Return Double.NaN
         End Try
     End Function
+    ''' <summary>
+    ''' Puts each survey point (DBPoint) into the octree at its plan position; GetNode is asked with z = 0.
+    ''' </summary>
+    Public Shared Sub DBPointsToOctreeNodes(octree As OctreeSearch.Octree, ids As ObjectId())
+        For Each id As ObjectId In ids
+            Dim pt As Point3d = GetDBPointCoordinatesByID(id)
+            octree.AddNode(pt.X, pt.Y, 0, id)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Puts each survey COGO point into the octree at its plan position.
+    ''' </summary>
+    Public Shared Sub COGOPointsToOctreeNodes(octree As OctreeSearch.Octree, ids As ObjectId())
+        For Each id As ObjectId In ids
+            Dim pt As Point3d = GetCOGOPointCoordinatesByID(id)
+            octree.AddNode(pt.X, pt.Y, 0, id)
+        Next
+    End Sub
 End Class

@@ -393,6 +393,54 @@ Public Class UserInput
 
     End Function
 
+    ''' <summary>
+    ''' Asks to select items of one DXF type in the drawing. Returns False with msg on a cancelled or
+    ''' empty selection.
+    ''' </summary>
+    Public Shared Function ObjectSelection(ByVal dxfName As String, ByVal itemsName As String, ByRef ids As ObjectId(), _
+                                           ByRef msg As String) As Boolean
+        Return ObjectSelection(dxfName, itemsName, ids, False, Nothing, msg)
+    End Function
+
+    ''' <summary>
+    ''' The same selection, also offering the List keyword: typing it returns False with explode = True.
+    ''' </summary>
+    Public Shared Function ObjectSelection(ByVal dxfName As String, ByVal itemsName As String, ByRef ids As ObjectId(), _
+                                           ByRef explode As Boolean, ByRef msg As String) As Boolean
+        Return ObjectSelection(dxfName, itemsName, ids, True, explode, msg)
+    End Function
+
+    Private Shared Function ObjectSelection(ByVal dxfName As String, ByVal itemsName As String, ByRef ids As ObjectId(), _
+                                            ByVal allowList As Boolean, ByRef explode As Boolean, ByRef msg As String) As Boolean
+        Dim pso As New PromptSelectionOptions()
+        pso.MessageForAdding = vbLf & "Выберите " & itemsName & ": "
+        If allowList Then
+            pso.Keywords.Add("List")
+            pso.MessageForAdding = vbLf & "Выберите " & itemsName & " или [List]: "
+            AddHandler ed.SelectionTextInput, AddressOf GetKeyword
+        End If
+        Dim filter As New SelectionFilter(New TypedValue() {New TypedValue(DxfCode.Start, dxfName)})
+        Try
+            Dim psr As PromptSelectionResult = ed.GetSelection(pso, filter)
+            Select Case psr.Status
+                Case PromptStatus.OK
+                    ids = psr.Value.GetObjectIds()
+                    Return True
+                Case PromptStatus.Cancel
+                    msg = "Операция прервана пользователем. "
+                Case Else
+                    msg = "Не выбраны " & itemsName & ". "
+            End Select
+            Return False
+        Catch ex As Autodesk.AutoCAD.Runtime.Exception When ex.ErrorStatus = Autodesk.AutoCAD.Runtime.ErrorStatus.OK
+            'введено ключевое слово List
+            explode = True
+            Return False
+        Finally
+            If allowList Then RemoveHandler ed.SelectionTextInput, AddressOf GetKeyword
+        End Try
+    End Function
+
     Private Shared Sub GetKeyword(ByVal sender As Object, ByVal e As SelectionTextInputEventArgs)
         'обработчик клавиатурного ввода
         If e.Input = "List" Then

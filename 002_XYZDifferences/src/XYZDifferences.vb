@@ -511,7 +511,7 @@ Public Class XYZDifferences
         Try
             Using locker As DocumentLock = doc.LockDocument()
 
-                Select Case environment
+                Select Case Initialization.environment
                     Case "ACAD"
                         'Передаем содержимое коллекции слоев трехмерной точки
                         If LayerNamesToArray(layerNames, errMsg, False) = False Then
@@ -825,7 +825,7 @@ Public Class XYZDifferences
         Try
             Using locker As DocumentLock = doc.LockDocument()
 
-                Select Case environment
+                Select Case Initialization.environment
                     Case "ACAD"
                         'Передаем содержимое коллекции слоев трехмерной точки
                         If LayerNamesToArray(layerNames, errMsg, False) = False Then
@@ -1099,7 +1099,7 @@ Public Class XYZDifferences
         Try
             Using locker As DocumentLock = doc.LockDocument()
 
-                Select Case environment
+                Select Case Initialization.environment
                     Case "ACAD"
                         'Передаем содержимое коллекции слоев трехмерной точки
                         If LayerNamesToArray(layerNames, errMsg, False) = False Then
@@ -1610,7 +1610,7 @@ Public Class XYZDifferences
         Try
             Using locker As DocumentLock = doc.LockDocument()
                 'Выбираем точки
-                Dim choice As String = environment
+                Dim choice As String = Initialization.environment
                 Select Case choice
                     Case "ACAD"
                         'Проверяем наличие и заморозку слоя в текущем пространстве
@@ -1816,7 +1816,7 @@ Public Class XYZDifferences
         Try
             Using locker As DocumentLock = doc.LockDocument()
                 'Выбираем точки
-                Dim choice As String = environment
+                Dim choice As String = Initialization.environment
                 Select Case choice
                     Case "ACAD"
                         'Проверяем наличие и заморозку слоя в текущем пространстве
@@ -2617,7 +2617,7 @@ Public Class XYZDifferences
             Using ThisDrawing As DocumentLock = doc.LockDocument()
                 'Ведем измерения в соотвествии с обстановкой
                 Dim pt1 As Point3d
-                Select Case environment
+                Select Case Initialization.environment
                     Case "ACAD"
                         'Передаем содержимое коллекции слоев трехмерной точки
                         If LayerNamesToArray(layerNames, errMsg, True) = False Then
@@ -2802,7 +2802,7 @@ Public Class XYZDifferences
         ed = doc.Editor
 
         ' Surfaces exist only in Civil 3D; in any other host only a message is written.
-        Select Case environment
+        Select Case Initialization.environment
             Case "C3D"
                 Call TINDIFFS()
             Case Else
@@ -3115,7 +3115,7 @@ Public Class XYZDifferences
         Dim objItem As String = Nothing
         Select Case reqType
             Case RequestType.DesignPoints
-                Select Case environment
+                Select Case Initialization.environment
                     Case "ACAD"
                         objItem = "слой"
                     Case "C3D"
@@ -3136,7 +3136,7 @@ Public Class XYZDifferences
                 End If
             Case RequestType.SurveyPoints
                 'Диалоговое окно выбора точки для определения фактических отклонений
-                Select Case environment
+                Select Case Initialization.environment
                     Case "ACAD"
                         objItem = "слой"
                     Case "C3D"
@@ -3167,7 +3167,7 @@ Public Class XYZDifferences
                     Exit Sub
                 End If
             Case RequestType.SurveyPointsForFlatOrTINProcessing
-                Select Case environment
+                Select Case Initialization.environment
                     Case "ACAD"
                         objItem = "слой"
                     Case "C3D"

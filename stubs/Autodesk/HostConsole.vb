@@ -1,0 +1,214 @@
+' Stand-in host services: the host program has no real command line or mouse, so the stand-in's
+' prompts, file dialogs and modal forms take their answers from the lines typed on standard input
+' (or from a test's scripted lines), and messages go to standard output.
+Imports System.IO
+Imports System.Threading
+Imports System.Windows.Forms
+
+Namespace StandIn
+
+    Public NotInheritable Class HostConsole
+
+        ''' <summary> The answer that cancels a prompt, like Esc at the command line. </summary>
+        Public Const CancelWord As String = "^C"
+
+        ''' <summary> Where Editor.WriteMessage, prompts and echoed answers go. </summary>
+        Public Shared Property Output As TextWriter = Console.Out
+
+        ''' <summary> Commands queued by Document.SendStringToExecute; the host runs them before reading input. </summary>
+        Public Shared ReadOnly PendingCommands As New Queue(Of String)
+
+        Private Class LineSource
+            Public ReadOnly Lines As New Concurrent.ConcurrentQueue(Of String)
+            Public Finished As Boolean
+        End Class
+
+        Private Shared source As LineSource = New LineSource With {.Finished = True}
+
+        ''' <summary> Starts reading lines from the reader on a background thread. </summary>
+        Public Shared Sub Attach(reader As TextReader)
+            Dim src As New LineSource()
+            source = src
+            PendingCommands.Clear()
+            Dim t As New Thread(Sub()
+                                    Try
+                                        Dim line As String = reader.ReadLine()
+                                        Do While line IsNot Nothing
+                                            src.Lines.Enqueue(line.TrimEnd(ChrW(13)))
+                                            line = reader.ReadLine()
+                                        Loop
+                                    Catch ex As System.Exception
+                                    End Try
+                                    src.Finished = True
+                                End Sub)
+            t.IsBackground = True
+            t.Start()
+        End Sub
+
+        ''' <summary> Takes the next line if one is there; keeps WinForms windows responsive meanwhile. </summary>
+        Public Shared Function WaitLine(ByRef line As String) As Boolean
+            Dim src As LineSource = source
+            Do
+                If src.Lines.TryDequeue(line) Then Return True
+                If src.Finished AndAlso src.Lines.IsEmpty Then
+                    line = Nothing
+                    Return False
+                End If
+                Pump()
+                Thread.Sleep(5)
+            Loop
+        End Function
+
+        ''' <summary>
+        ''' At the command prompt: a command queued by SendStringToExecute comes first, else the next
+        ''' input line. Nothing at the end of input.
+        ''' </summary>
+        Public Shared Function NextCommand(prompt As String) As String
+            Output.Write(prompt)
+            Dim src As LineSource = source
+            Dim line As String = Nothing
+            Do
+                If PendingCommands.Count > 0 Then
+                    line = PendingCommands.Dequeue()
+                    Exit Do
+                End If
+                If src.Lines.TryDequeue(line) Then Exit Do
+                If src.Finished AndAlso src.Lines.IsEmpty Then
+                    Output.WriteLine()
+                    Return Nothing
+                End If
+                Pump()
+                Thread.Sleep(5)
+            Loop
+            Output.WriteLine(line)
+            Output.Flush()
+            Return line
+        End Function
+
+        ''' <summary> True when the input has ended and every line was taken. </summary>
+        Public Shared ReadOnly Property AtEnd As Boolean
+            Get
+                Return source.Finished AndAlso source.Lines.IsEmpty
+            End Get
+        End Property
+
+        Public Shared Function TryTakeLine(ByRef line As String) As Boolean
+            Return source.Lines.TryDequeue(line)
+        End Function
+
+        Public Shared Sub Pump()
+            If Application.OpenForms.Count > 0 Then Application.DoEvents()
+        End Sub
+
+        ''' <summary> Writes the prompt, waits for an answer and echoes it. Nothing at the end of input. </summary>
+        Public Shared Function Ask(prompt As String) As String
+            Output.Write(prompt)
+            Dim line As String = Nothing
+            If WaitLine(line) Then
+                Output.WriteLine(line)
+            Else
+                Output.WriteLine()
+            End If
+            Output.Flush()
+            Return line
+        End Function
+
+        ''' <summary>
+        ''' Shows a form modally over the owner. While it is open, each input line acts on a control
+        ''' of the form: "Name" clicks a button or checks a radio button, "Name=value" selects a list
+        ''' or combo item, sets a check box (True/False) or a text box, "Name!" double-clicks. At the
+        ''' end of input the form's cancel button is clicked (or the form closed).
+        ''' </summary>
+        Public Shared Function ShowModal(form As Form, owner As IWin32Window) As DialogResult
+            Output.WriteLine("[Диалог: " & form.Text & "]")
+            Dim timer As New System.Windows.Forms.Timer With {.Interval = 20}
+            AddHandler timer.Tick, Sub()
+                                       Dim line As String = Nothing
+                                       If TryTakeLine(line) Then
+                                           Output.WriteLine("> " & line)
+                                           If Not ApplyToForm(form, line) Then
+                                               Output.WriteLine("[Нет такого элемента: " & line & "]")
+                                           End If
+                                       ElseIf AtEnd Then
+                                           timer.Stop()
+                                           If form.CancelButton IsNot Nothing Then
+                                               form.CancelButton.PerformClick()
+                                           End If
+                                           If form.Visible Then form.Close()
+                                       End If
+                                   End Sub
+            timer.Start()
+            Try
+                Return form.ShowDialog(owner)
+            Finally
+                timer.Stop()
+                timer.Dispose()
+            End Try
+        End Function
+
+        ''' <summary> Applies one scripted line to a control of the form (see ShowModal). </summary>
+        Public Shared Function ApplyToForm(form As Form, line As String) As Boolean
+            Dim name As String = line.Trim()
+            Dim value As String = Nothing
+            Dim eq As Integer = name.IndexOf("="c)
+            If eq > 0 Then
+                value = name.Substring(eq + 1)
+                name = name.Substring(0, eq).Trim()
+            End If
+            Dim doubleClick As Boolean = name.EndsWith("!")
+            If doubleClick Then name = name.TrimEnd("!"c)
+
+            Dim found As Control() = form.Controls.Find(name, True)
+            If found.Length = 0 Then
+                For Each strip As ToolStrip In AllControls(form).OfType(Of ToolStrip)()
+                    Dim items As ToolStripItem() = strip.Items.Find(name, True)
+                    If items.Length > 0 Then
+                        items(0).PerformClick()
+                        Return True
+                    End If
+                Next
+                Return False
+            End If
+            Dim c As Control = found(0)
+            If value IsNot Nothing Then
+                If TypeOf c Is ListBox Then
+                    Dim lb As ListBox = DirectCast(c, ListBox)
+                    lb.SelectedIndex = lb.FindStringExact(value)
+                ElseIf TypeOf c Is ComboBox Then
+                    Dim cb As ComboBox = DirectCast(c, ComboBox)
+                    Dim i As Integer = cb.FindStringExact(value)
+                    If i >= 0 Then cb.SelectedIndex = i Else cb.Text = value
+                ElseIf TypeOf c Is CheckBox Then
+                    DirectCast(c, CheckBox).Checked = Boolean.Parse(value)
+                ElseIf TypeOf c Is RadioButton Then
+                    DirectCast(c, RadioButton).Checked = Boolean.Parse(value)
+                Else
+                    c.Text = value
+                End If
+            ElseIf TypeOf c Is ButtonBase AndAlso Not doubleClick Then
+                If TypeOf c Is RadioButton Then
+                    DirectCast(c, RadioButton).Checked = True
+                ElseIf TypeOf c Is CheckBox Then
+                    DirectCast(c, CheckBox).Checked = Not DirectCast(c, CheckBox).Checked
+                Else
+                    DirectCast(c, IButtonControl).PerformClick()
+                End If
+            End If
+            If doubleClick Then
+                GetType(Control).GetMethod("OnDoubleClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(c, New Object() {EventArgs.Empty})
+            End If
+            Return True
+        End Function
+
+        Private Shared Iterator Function AllControls(parent As Control) As IEnumerable(Of Control)
+            For Each c As Control In parent.Controls
+                Yield c
+                For Each child As Control In AllControls(c)
+                    Yield child
+                Next
+            Next
+        End Function
+
+    End Class
+
+End Namespace
