@@ -340,30 +340,6 @@ Namespace Autodesk.Civil.DatabaseServices
         End Function
     End Class
 
-    ''' <summary> Base of the civil surfaces. </summary>
-    Public MustInherit Class Surface
-        Inherits Entity
-
-        Public Property Name As String = ""
-    End Class
-
-    ''' <summary> A surface of triangles; the elevation at a point is interpolated in the triangle under it. </summary>
-    Public Class TinSurface
-        Inherits Surface
-
-        Friend ReadOnly Triangles As New List(Of Point3d())
-
-        Friend Overrides ReadOnly Property DxfName As String
-            Get
-                Return "AECC_TIN_SURFACE"
-            End Get
-        End Property
-
-        Public Function FindElevationAtXY(x As Double, y As Double) As Double
-            Throw New NotImplementedException("TinSurface.FindElevationAtXY")
-        End Function
-    End Class
-
 End Namespace
 
 Namespace Autodesk.Civil.DatabaseServices.Styles
