@@ -100,6 +100,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Const ModelSpace As String = "*Model_Space"
 
         Friend ReadOnly Entities As New List(Of Entity)
+        ''' <summary> A dynamic block's properties with their defaults, which its references start from. </summary>
+        Friend ReadOnly DynamicProperties As New DynamicBlockReferencePropertyCollection()
 
         Public Function AppendEntity(entity As Entity) As ObjectId
             If Db Is Nothing Then Throw New Exception(ErrorStatus.NotInDatabase, "Block is not in a database")
@@ -116,6 +118,16 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return "BLOCK"
             End Get
         End Property
+
+        Friend Overrides Sub Save(bag As StandIn.PropertyBag)
+            MyBase.Save(bag)
+            If DynamicProperties.Count > 0 Then bag("dynamic") = DynamicProperties.Format()
+        End Sub
+
+        Friend Overrides Sub Load(bag As StandIn.PropertyBag)
+            MyBase.Load(bag)
+            If bag("dynamic") IsNot Nothing Then DynamicProperties.Parse(bag("dynamic"))
+        End Sub
 
         Friend Overrides Sub AcceptChild(child As DBObject)
             Entities.Add(DirectCast(child, Entity))
