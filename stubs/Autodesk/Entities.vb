@@ -51,13 +51,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         ''' <summary> The DXF name that selection filters compare with DxfCode.Start. </summary>
         Friend MustOverride ReadOnly Property DxfName As String
 
-        Public ReadOnly Property BlockId As ObjectId
-            Get
-                Return OwnerId
-            End Get
-        End Property
-
+        ''' <summary> Entities that the plug-ins move or turn override this. </summary>
         Public Overridable Sub TransformBy(transform As Matrix3d)
+            Throw New NotSupportedException("TransformBy: " & [GetType]().Name)
         End Sub
 
         ''' <summary> Nothing when the entity has no extent. </summary>
@@ -76,10 +72,13 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Get
         End Property
 
-        Public Sub SetDatabaseDefaults()
-        End Sub
-
+        ''' <summary> The drawing's defaults for a new entity: layer "0", colour, linetype and weight by layer. </summary>
         Public Sub SetDatabaseDefaults(db As Database)
+            Layer = "0"
+            ColorIndex = 256
+            Linetype = "ByLayer"
+            LinetypeScale = 1
+            LineWeight = LineWeight.ByLayer
         End Sub
 
         Friend Overrides ReadOnly Property RecordName As String
@@ -234,7 +233,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             MyBase.Save(bag)
             bag("text") = TextString
             bag.SetPoint("position", Position)
-            bag.SetPoint("alignment", AlignmentPoint)
+            If Not IsLeftBase Then bag.SetPoint("alignment", AlignmentPoint)
             bag.SetDouble("height", Height)
             bag.SetDouble("rotation", Rotation)
             bag("hmode") = HorizontalMode.ToString()
@@ -266,7 +265,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         Private ReadOnly vertices As New List(Of Vertex)
         Public Property Elevation As Double
-        Public Property Closed As Boolean
 
         Friend Overrides ReadOnly Property DxfName As String
             Get
@@ -274,30 +272,12 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Get
         End Property
 
-        Public ReadOnly Property NumberOfVertices As Integer
-            Get
-                Return vertices.Count
-            End Get
-        End Property
-
         Public Sub AddVertexAt(index As Integer, pt As Point2d, bulge As Double, startWidth As Double, endWidth As Double)
             vertices.Insert(index, New Vertex With {.Point = pt, .Bulge = bulge, .StartWidth = startWidth, .EndWidth = endWidth})
         End Sub
 
-        Public Function GetPoint2dAt(index As Integer) As Point2d
-            Return vertices(index).Point
-        End Function
-
-        Public Function GetPoint3dAt(index As Integer) As Point3d
+        Private Function GetPoint3dAt(index As Integer) As Point3d
             Return New Point3d(vertices(index).Point.X, vertices(index).Point.Y, Elevation)
-        End Function
-
-        Public Function GetStartWidthAt(index As Integer) As Double
-            Return vertices(index).StartWidth
-        End Function
-
-        Public Function GetEndWidthAt(index As Integer) As Double
-            Return vertices(index).EndWidth
         End Function
 
         Public Overrides Sub TransformBy(transform As Matrix3d)

@@ -17,12 +17,6 @@ Namespace Autodesk.AutoCAD.Geometry
             Me.Y = y
         End Sub
 
-        Public Shared ReadOnly Property Origin As Point2d
-            Get
-                Return New Point2d(0, 0)
-            End Get
-        End Property
-
         Public Function GetDistanceTo(pt As Point2d) As Double
             Return Math.Sqrt((pt.X - X) ^ 2 + (pt.Y - Y) ^ 2)
         End Function
@@ -99,22 +93,6 @@ Namespace Autodesk.AutoCAD.Geometry
             Return m.Apply(Me, 1)
         End Function
 
-        Public Function Add(v As Vector3d) As Point3d
-            Return New Point3d(X + v.X, Y + v.Y, Z + v.Z)
-        End Function
-
-        Public Shared Operator +(p As Point3d, v As Vector3d) As Point3d
-            Return p.Add(v)
-        End Operator
-
-        Public Shared Operator =(a As Point3d, b As Point3d) As Boolean
-            Return a.X = b.X AndAlso a.Y = b.Y AndAlso a.Z = b.Z
-        End Operator
-
-        Public Shared Operator <>(a As Point3d, b As Point3d) As Boolean
-            Return Not a = b
-        End Operator
-
         Public Overrides Function ToString() As String
             Return String.Format(Globalization.CultureInfo.InvariantCulture, "({0},{1},{2})", X, Y, Z)
         End Function
@@ -130,18 +108,6 @@ Namespace Autodesk.AutoCAD.Geometry
             Me.Y = y
             Me.Z = z
         End Sub
-
-        Public Shared ReadOnly Property XAxis As Vector3d
-            Get
-                Return New Vector3d(1, 0, 0)
-            End Get
-        End Property
-
-        Public Shared ReadOnly Property YAxis As Vector3d
-            Get
-                Return New Vector3d(0, 1, 0)
-            End Get
-        End Property
 
         Public Shared ReadOnly Property ZAxis As Vector3d
             Get
@@ -187,12 +153,6 @@ Namespace Autodesk.AutoCAD.Geometry
             End Get
         End Property
 
-        Default Public ReadOnly Property Item(row As Integer, column As Integer) As Double
-            Get
-                Return Cells()(row, column)
-            End Get
-        End Property
-
         Public Shared Function Displacement(v As Vector3d) As Matrix3d
             Return New Matrix3d(New Double(3, 3) {{1, 0, 0, v.X}, {0, 1, 0, v.Y}, {0, 0, 1, v.Z}, {0, 0, 0, 1}})
         End Function
@@ -224,14 +184,6 @@ Namespace Autodesk.AutoCAD.Geometry
             Next
             Return New Matrix3d(r)
         End Operator
-
-        Public Function PreMultiplyBy(left As Matrix3d) As Matrix3d
-            Return left * Me
-        End Function
-
-        Public Function PostMultiplyBy(right As Matrix3d) As Matrix3d
-            Return Me * right
-        End Function
 
         ''' <summary> Inverse of an affine matrix (Gauss-Jordan on the 4x4). </summary>
         Public Function Inverse() As Matrix3d
