@@ -29,7 +29,12 @@ Public Module HostRun
     ''' drawing text given and the typed lines; returns what it printed, the drawing it wrote last.
     ''' </summary>
     Public Function RunHostIn(home As String, plugin As String, civil As Boolean, drawing As String, ParamArray lines As String()) As String
-        Dim args As New List(Of String) From {"""" & Path.Combine(BinFolder, "AcadHost.exe") & """"}
+        Return RunHostFrom(BinFolder, home, plugin, civil, drawing, lines)
+    End Function
+
+    ''' <summary> The same with the host program of another folder (a copy of the build output). </summary>
+    Public Function RunHostFrom(folder As String, home As String, plugin As String, civil As Boolean, drawing As String, ParamArray lines As String()) As String
+        Dim args As New List(Of String) From {"""" & Path.Combine(folder, "AcadHost.exe") & """"}
         If civil Then args.Add("--civil")
         If drawing IsNot Nothing Then
             Dim file As String = Path.Combine(home, "drawing.txt")

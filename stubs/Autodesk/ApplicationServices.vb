@@ -55,7 +55,9 @@ Namespace Autodesk.AutoCAD.ApplicationServices
         End Sub
     End Class
 
+    <Global.System.ComponentModel.TypeConverter(GetType(StandIn.SessionOnlyConverter))>
     Public Delegate Sub DocumentCollectionEventHandler(sender As Object, e As DocumentCollectionEventArgs)
+    <Global.System.ComponentModel.TypeConverter(GetType(StandIn.SessionOnlyConverter))>
     Public Delegate Sub DocumentDestroyedEventHandler(sender As Object, e As DocumentDestroyedEventArgs)
 
     Public Class DocumentCollection
@@ -194,11 +196,14 @@ Namespace Autodesk.AutoCAD.ApplicationServices.Core
             Return StandIn.HostConsole.ShowModal(form, MainWindow.Form1)
         End Function
 
+        ''' <summary> Shows the form over the main window and says so on the command line, and again when it closes. </summary>
         Public Shared Sub ShowModelessDialog(owner As IntPtr, form As Form, persist As Boolean)
+            StandIn.HostConsole.Output.WriteLine("[Палитра: " & form.Text & "]")
+            AddHandler form.FormClosed, Sub() StandIn.HostConsole.Output.WriteLine("[Палитра закрыта: " & form.Text & "]")
             form.Show(MainWindow.Form1)
         End Sub
 
-        ''' <summary> Shows the text to the user: on the command line and in a message box that the next input line closes. </summary>
+        ''' <summary> Shows the text to the user on the command line (a scripted run has no one to close a message box). </summary>
         Public Shared Sub ShowAlertDialog(message As String)
             StandIn.HostConsole.Output.WriteLine("[Предупреждение: " & message & "]")
             StandIn.HostConsole.Output.Flush()
@@ -208,6 +213,29 @@ Namespace Autodesk.AutoCAD.ApplicationServices.Core
 End Namespace
 
 Namespace StandIn
+
+    ''' <summary>
+    ''' Lets My.Settings hold an event handler for the session: the settings file keeps nothing for
+    ''' it (written empty, read back as Nothing), as the desktop runtime, which cannot serialize a
+    ''' delegate either, leaves it out, where Mono would throw from Save.
+    ''' </summary>
+    Public Class SessionOnlyConverter
+        Inherits Global.System.ComponentModel.TypeConverter
+
+        Public Overrides Function CanConvertFrom(context As Global.System.ComponentModel.ITypeDescriptorContext, sourceType As Type) As Boolean
+            Return sourceType Is GetType(String) OrElse MyBase.CanConvertFrom(context, sourceType)
+        End Function
+
+        Public Overrides Function ConvertFrom(context As Global.System.ComponentModel.ITypeDescriptorContext, culture As Globalization.CultureInfo, value As Object) As Object
+            If TypeOf value Is String Then Return Nothing
+            Return MyBase.ConvertFrom(context, culture, value)
+        End Function
+
+        Public Overrides Function ConvertTo(context As Global.System.ComponentModel.ITypeDescriptorContext, culture As Globalization.CultureInfo, value As Object, destinationType As Type) As Object
+            If destinationType Is GetType(String) Then Return ""
+            Return MyBase.ConvertTo(context, culture, value, destinationType)
+        End Function
+    End Class
 
     ''' <summary> Late-bound automation object of the host; ZoomExtents fits the view to the drawing. </summary>
     Public Class AcadApplicationObject

@@ -100,12 +100,21 @@ Namespace StandIn
             If Application.OpenForms.Count > 0 Then Application.DoEvents()
         End Sub
 
-        ''' <summary> Writes the prompt, waits for an answer and echoes it. Nothing at the end of input. </summary>
+        ''' <summary>
+        ''' Writes the prompt, waits for an answer and echoes it. Nothing at the end of input. A line
+        ''' "@Name..." meanwhile is a click or entry on the palette (ApplyToPalette), as a user can
+        ''' reach it while a command waits; the prompt then waits on.
+        ''' </summary>
         Public Shared Function Ask(prompt As String) As String
             Output.Write(prompt)
             Dim line As String = Nothing
             If WaitLine(line) Then
                 Output.WriteLine(line)
+                Do While line.StartsWith("@") AndAlso line.Length > 1 AndAlso Char.IsLetter(line(1))
+                    ApplyToPalette(line.Substring(1))
+                    If Not WaitLine(line) Then Return Nothing
+                    Output.WriteLine(line)
+                Loop
             Else
                 Output.WriteLine()
             End If
@@ -146,7 +155,19 @@ Namespace StandIn
             End Try
         End Function
 
-        ''' <summary> Applies one scripted line to a control of the form (see ShowModal). </summary>
+        ''' <summary> Applies the line to the open modeless palette (the last form shown with an owner). </summary>
+        Public Shared Sub ApplyToPalette(line As String)
+            Dim form As Form = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Visible AndAlso f.Owner IsNot Nothing)
+            If form Is Nothing OrElse Not ApplyToForm(form, line) Then
+                Output.WriteLine("Нет такого элемента палитры: " & line)
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' Applies one scripted line to a control of the form (see ShowModal). "Grid[col,row]=value"
+        ''' edits a grid cell (ApplyToCell). A disabled toolbar item is not reached: the line says
+        ''' so with its tooltip, as a user pointing at it would see.
+        ''' </summary>
         Public Shared Function ApplyToForm(form As Form, line As String) As Boolean
             Dim name As String = line.Trim()
             Dim value As String = Nothing
@@ -157,13 +178,23 @@ Namespace StandIn
             End If
             Dim doubleClick As Boolean = name.EndsWith("!")
             If doubleClick Then name = name.TrimEnd("!"c)
+            If name.EndsWith("]") AndAlso name.IndexOf("["c) > 0 Then Return ApplyToCell(form, name, value)
 
             Dim found As Control() = form.Controls.Find(name, True)
             If found.Length = 0 Then
                 For Each strip As ToolStrip In AllControls(form).OfType(Of ToolStrip)()
-                    Dim items As ToolStripItem() = strip.Items.Find(name, True)
-                    If items.Length > 0 Then
-                        items(0).PerformClick()
+                    Dim item As ToolStripItem = FindItem(strip.Items, name)
+                    If item IsNot Nothing Then
+                        Dim blocked As ToolStripItem = item
+                        Do While blocked IsNot Nothing AndAlso blocked.Enabled
+                            blocked = blocked.OwnerItem
+                        Loop
+                        If blocked Is Nothing Then
+                            item.PerformClick()
+                        Else
+                            Dim tip As String = If(String.IsNullOrEmpty(blocked.ToolTipText) AndAlso blocked.AutoToolTip, blocked.Text, blocked.ToolTipText)?.Replace(vbCr, "")
+                            Output.WriteLine("[Недоступно: " & name & If(String.IsNullOrEmpty(tip), "", " (" & tip & ")") & "]")
+                        End If
                         Return True
                     End If
                 Next
@@ -198,6 +229,51 @@ Namespace StandIn
                 GetType(Control).GetMethod("OnDoubleClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(c, New Object() {EventArgs.Empty})
             End If
             Return True
+        End Function
+
+        ''' <summary>
+        ''' "Grid[col,row]=value" as a user's edit: the cell is made current and its editor opened; a
+        ''' list editor selects the item, a text editor takes the text and is validated (its own
+        ''' Validating handlers run), then the edit ends. "Grid[col,row]" prints what the cell shows.
+        ''' </summary>
+        Private Shared Function ApplyToCell(form As Form, name As String, value As String) As Boolean
+            Dim at As Integer = name.IndexOf("["c)
+            Dim grid As DataGridView = form.Controls.Find(name.Substring(0, at), True).OfType(Of DataGridView)().FirstOrDefault()
+            Dim index As String() = name.Substring(at + 1).TrimEnd("]"c).Split(","c)
+            Dim col, row As Integer
+            If grid Is Nothing OrElse index.Length <> 2 OrElse Not Integer.TryParse(index(0), col) OrElse Not Integer.TryParse(index(1), row) _
+                OrElse col < 0 OrElse row < 0 OrElse col >= grid.ColumnCount OrElse row >= grid.RowCount Then Return False
+            If value Is Nothing Then
+                Output.WriteLine("[" & name & ": " & CStr(grid(col, row).FormattedValue) & "]")
+            ElseIf Not grid.Enabled Then
+                Output.WriteLine("[Недоступно: " & name & "]")
+            Else
+                grid.CurrentCell = grid(col, row)
+                If Not grid.IsCurrentCellInEditMode AndAlso Not grid.BeginEdit(True) Then
+                    Output.WriteLine("[Ячейка закрыта для правки: " & name & "]")
+                    Return True
+                End If
+                Dim combo As ComboBox = TryCast(grid.EditingControl, ComboBox)
+                If combo IsNot Nothing Then
+                    combo.SelectedIndex = combo.FindStringExact(value)
+                Else
+                    grid.EditingControl.Text = value
+                    Dim e As New System.ComponentModel.CancelEventArgs()
+                    GetType(Control).GetMethod("OnValidating", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(grid.EditingControl, New Object() {e})
+                    If e.Cancel Then Return True
+                End If
+                grid.EndEdit()
+            End If
+            Return True
+        End Function
+
+        Private Shared Function FindItem(items As ToolStripItemCollection, name As String) As ToolStripItem
+            For Each item As ToolStripItem In items
+                If item.Name = name Then Return item
+                Dim inner As ToolStripItem = If(TypeOf item Is ToolStripDropDownItem, FindItem(DirectCast(item, ToolStripDropDownItem).DropDownItems, name), Nothing)
+                If inner IsNot Nothing Then Return inner
+            Next
+            Return Nothing
         End Function
 
         Private Shared Iterator Function AllControls(parent As Control) As IEnumerable(Of Control)

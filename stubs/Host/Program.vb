@@ -6,8 +6,9 @@
 '
 '   mono AcadHost.exe [--civil] [--drawing FILE] [--out FILE] PLUGIN.dll [PLUGIN.dll ...]
 '
-' A line "@Name" or "@Name=value" at the command prompt acts on the open palette (see
-' StandIn.HostConsole.ApplyToForm), as a click or an entry would.
+' A line "@Name", "@Name=value" or "@Grid[col,row]=value" at the command prompt, or at a prompt of
+' a running command, acts on the open palette (see StandIn.HostConsole.ApplyToPalette), as a click
+' or an entry would; "@Grid[col,row]" prints what the cell shows.
 Imports System.IO
 Imports System.Reflection
 Imports Autodesk.AutoCAD.ApplicationServices
@@ -92,10 +93,7 @@ Public NotInheritable Class Host
             Dim name As String = line.Trim()
             If name.Length = 0 Then Continue Do
             If name.StartsWith("@") Then
-                Dim form As Windows.Forms.Form = Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().LastOrDefault(Function(f) f.Visible AndAlso f.Owner IsNot Nothing)
-                If form Is Nothing OrElse Not HostConsole.ApplyToForm(form, name.Substring(1)) Then
-                    output.WriteLine("Нет такого элемента палитры: " & name.Substring(1))
-                End If
+                HostConsole.ApplyToPalette(name.Substring(1))
                 Continue Do
             End If
             Dim method As MethodInfo = Nothing
