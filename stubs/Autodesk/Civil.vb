@@ -234,11 +234,29 @@ Namespace Autodesk.Civil.DatabaseServices
 
         Public Property Name As String
         Public Property Description As String = ""
-        Public Property PointStyleId As ObjectId
         Public Property PointLabelStyleId As ObjectId
         Friend IsAllPoints As Boolean
+        Private styleId As ObjectId
+        ' A style read from the drawing file after the group: its handle, found once the file is read.
+        Private styleHandle As String
+        Private fileObjects As Dictionary(Of String, DBObject)
         Private query As New StandardPointGroupQuery()
         Private numbers As UInteger()
+
+        Public Property PointStyleId As ObjectId
+            Get
+                Dim style As DBObject = Nothing
+                If styleHandle IsNot Nothing AndAlso fileObjects.TryGetValue(styleHandle, style) Then
+                    styleId = style.ObjectId
+                    styleHandle = Nothing
+                End If
+                Return styleId
+            End Get
+            Set(value As ObjectId)
+                styleId = value
+                styleHandle = Nothing
+            End Set
+        End Property
 
         Friend Overrides ReadOnly Property RecordName As String
             Get
@@ -287,8 +305,8 @@ Namespace Autodesk.Civil.DatabaseServices
         End Sub
 
         Friend Overrides Sub Loaded(bag As StandIn.PropertyBag, byHandle As Dictionary(Of String, DBObject))
-            Dim style As DBObject = Nothing
-            If bag("style") IsNot Nothing AndAlso byHandle.TryGetValue(bag("style"), style) Then PointStyleId = style.ObjectId
+            styleHandle = bag("style")
+            fileObjects = byHandle
         End Sub
     End Class
 
