@@ -123,6 +123,8 @@ Namespace StandIn
             Output.WriteLine("[Диалог: " & form.Text & "]")
             Dim timer As New System.Windows.Forms.Timer With {.Interval = 20}
             AddHandler timer.Tick, Sub()
+                                       ' A form already closing leaves the next line to what follows it.
+                                       If form.DialogResult <> DialogResult.None OrElse Not form.Visible Then Return
                                        Dim line As String = Nothing
                                        If TryTakeLine(line) Then
                                            Output.WriteLine("> " & line)
