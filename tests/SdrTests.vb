@@ -99,6 +99,7 @@ Public Class SdrTests
         Assert.Equal({"JOB - Станции:1,2", "JOB:3,4"}, Groups(first))
         Dim second As String = RunHostIn(home, Sdr, True, Drawing(first), "SDRIMPORT", file)
         Assert.Equal({"JOB - Станции:1-2,5-6", "JOB:3-4,7-8"}, Groups(second))
+        Assert.Contains("Точек импортировано: 4.", second)
         Assert.Equal(Records(second, "POINTSTYLE").Select(Function(r) Field(r, "h")),
                      Records(second, "POINTGROUP").Skip(1).Select(Function(r) Field(r, "style")))
     End Sub

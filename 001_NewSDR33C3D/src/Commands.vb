@@ -625,6 +625,9 @@ nextStringInFile:
 
 #Region "Создание, модификация запросов, присвоение групп точек."
 
+                ' Число точек, прочитанных из файла (списки ниже дополняются номерами точек групп).
+                Dim importedCount As Integer = station.Count + fromPC.Count + userInput.Count + surveys.Count
+
                 Dim groupStationId As ObjectId
                 Dim groupFromPCId As ObjectId
                 Dim groupUserInputId As ObjectId
@@ -745,7 +748,7 @@ nextStringInFile:
                 ' Информация о завершении.
                 ' Сообщение выводится после регенерации, контролируется вызовом app.ZoomExtents().
                 ed.WriteMessage(vbNewLine & "Завершено. " & "Точек импортировано: " &
-                               (station.Count + fromPC.Count + userInput.Count + surveys.Count).ToString & ". ")
+                               importedCount.ToString & ". ")
 
             End Using
 
