@@ -420,13 +420,14 @@ Namespace Autodesk.AutoCAD.EditorInput
         ''' <summary>
         ''' Selection: lines of "ALL" or a window "x1,y1 x2,y2" add entities until an empty line. A
         ''' keyword raises SelectionTextInput; an exception its handler throws ends the selection
-        ''' and reaches the caller, as in the host.
+        ''' and reaches the caller, as in the host. The keywords are not added to the prompt: the
+        ''' caller writes them into its message.
         ''' </summary>
         Public Function GetSelection(options As PromptSelectionOptions, filter As SelectionFilter) As PromptSelectionResult
             Dim chosen As New List(Of ObjectId)
             Dim message As String = If(options.MessageForAdding, If(options.Message, ""))
             If String.IsNullOrEmpty(message) Then message = "Выберите объекты: "
-            Dim prompt As New PromptPointOptions(message) With {.AppendKeywordsToMessage = True, .KeywordsFrom = options.Keywords}
+            Dim prompt As New PromptPointOptions(message) With {.KeywordsFrom = options.Keywords}
             Do
                 Dim answer As String = HostConsole.Ask(vbLf & prompt.PromptText())
                 If IsCancel(answer) Then Return New PromptSelectionResult(PromptStatus.Cancel, Nothing)

@@ -121,6 +121,9 @@ Namespace StandIn
         ''' </summary>
         Public Shared Function ShowModal(form As Form, owner As IWin32Window) As DialogResult
             Output.WriteLine("[Диалог: " & form.Text & "]")
+            For Each lb As ListBox In AllControls(form).OfType(Of ListBox)()
+                Output.WriteLine("[" & lb.Name & ": " & String.Join("; ", lb.Items.Cast(Of Object)()) & "]")
+            Next
             Dim timer As New System.Windows.Forms.Timer With {.Interval = 20}
             AddHandler timer.Tick, Sub()
                                        Dim line As String = Nothing
