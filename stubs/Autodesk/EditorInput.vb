@@ -145,9 +145,6 @@ Namespace Autodesk.AutoCAD.EditorInput
     Public Class PromptDoubleOptions
         Inherits PromptOptions
 
-        Public Property AllowNegative As Boolean = True
-        Public Property AllowZero As Boolean = True
-
         Public Sub New(message As String)
             MyBase.New(message)
         End Sub
@@ -157,8 +154,6 @@ Namespace Autodesk.AutoCAD.EditorInput
         Inherits PromptOptions
 
         Public Property MessageForAdding As String
-        Public Property MessageForRemoval As String
-        Public Property SingleOnly As Boolean
 
         Public Sub New()
             MyBase.New("")
@@ -222,17 +217,7 @@ Namespace Autodesk.AutoCAD.EditorInput
         End Sub
     End Class
 
-    Public Class SelectedObject
-        Public ReadOnly Property ObjectId As ObjectId
-
-        Public Sub New(id As ObjectId)
-            ObjectId = id
-        End Sub
-    End Class
-
     Public Class SelectionSet
-        Implements IEnumerable
-
         Private ReadOnly ids As List(Of ObjectId)
 
         Private Sub New(ids As IEnumerable(Of ObjectId))
@@ -251,10 +236,6 @@ Namespace Autodesk.AutoCAD.EditorInput
 
         Public Function GetObjectIds() As ObjectId()
             Return ids.ToArray()
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return ids.Select(Function(i) New SelectedObject(i)).GetEnumerator()
         End Function
     End Class
 
@@ -405,18 +386,6 @@ Namespace Autodesk.AutoCAD.EditorInput
             Return New PromptSelectionResult(PromptStatus.OK, SelectionSet.FromObjectIds(ids))
         End Function
 
-        Public Function GetSelection() As PromptSelectionResult
-            Return GetSelection(New PromptSelectionOptions(), Nothing)
-        End Function
-
-        Public Function GetSelection(filter As SelectionFilter) As PromptSelectionResult
-            Return GetSelection(New PromptSelectionOptions(), filter)
-        End Function
-
-        Public Function GetSelection(options As PromptSelectionOptions) As PromptSelectionResult
-            Return GetSelection(options, Nothing)
-        End Function
-
         ''' <summary>
         ''' Selection: lines of "ALL" or a window "x1,y1 x2,y2" add entities until an empty line. A
         ''' keyword raises SelectionTextInput; an exception its handler throws ends the selection
@@ -459,7 +428,6 @@ Namespace Autodesk.AutoCAD.EditorInput
                 Dim before As Integer = chosen.Count
                 chosen = chosen.Union(found).ToList()
                 WriteMessage(vbLf & "Найдено: " & found.Count & ", всего: " & chosen.Count)
-                If options.SingleOnly AndAlso chosen.Count > 0 Then Exit Do
             Loop
             If chosen.Count = 0 Then Return New PromptSelectionResult(PromptStatus.Error, Nothing)
             Return New PromptSelectionResult(PromptStatus.OK, SelectionSet.FromObjectIds(chosen.ToArray()))

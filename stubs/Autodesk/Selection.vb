@@ -6,9 +6,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
     Public Enum DxfCode
         Start = 0
-        Text = 1
         LayerName = 8
-        Color = 62
     End Enum
 
     Public Structure TypedValue
@@ -33,10 +31,6 @@ Namespace Autodesk.AutoCAD.EditorInput
             values = value
         End Sub
 
-        Public Function GetFilter() As TypedValue()
-            Return values
-        End Function
-
         Friend Function Accepts(e As Entity) As Boolean
             For Each v As TypedValue In values
                 Select Case CType(v.TypeCode, DxfCode)
@@ -44,8 +38,6 @@ Namespace Autodesk.AutoCAD.EditorInput
                         If Not String.Equals(e.DxfName, CStr(v.Value), StringComparison.OrdinalIgnoreCase) Then Return False
                     Case DxfCode.LayerName
                         If Not String.Equals(e.Layer, CStr(v.Value), StringComparison.OrdinalIgnoreCase) Then Return False
-                    Case DxfCode.Color
-                        If e.ColorIndex <> CInt(v.Value) Then Return False
                 End Select
             Next
             Return True

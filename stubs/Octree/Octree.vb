@@ -36,9 +36,6 @@ Namespace OctreeSearch
         Private ReadOnly minSize As Double
         Private ReadOnly maxDepth As Integer
 
-        ''' <summary> Number of points added. </summary>
-        Public ReadOnly Property Count As Integer
-
         ''' <param name="top">Largest X.</param>
         ''' <param name="left">Smallest X.</param>
         ''' <param name="right">Largest Y.</param>
@@ -64,7 +61,6 @@ Namespace OctreeSearch
                 Grow(x, y, z)
             Loop
             Insert(root, New Entry With {.X = x, .Y = y, .Z = z, .Item = item})
-            _Count += 1
         End Sub
 
         ''' <summary> Doubles the root cube toward the point. </summary>
