@@ -126,6 +126,8 @@ Namespace StandIn
             Next
             Dim timer As New System.Windows.Forms.Timer With {.Interval = 20}
             AddHandler timer.Tick, Sub()
+                                       ' A form that is closing takes no more lines: they are the next prompts'.
+                                       If form.DialogResult <> DialogResult.None OrElse Not form.Visible Then Return
                                        Dim line As String = Nothing
                                        If TryTakeLine(line) Then
                                            Output.WriteLine("> " & line)
