@@ -1,4 +1,3 @@
-Imports System.IO
 Imports System.Text.RegularExpressions
 
 ''' <summary> Issue: automatic pairing, point selection, flat level and TIN commands of XYZDifferences. </summary>
@@ -51,15 +50,11 @@ Public Class AutoCommandsTests
 
     <Fact>
     Public Sub AutoZ_PlacesHeightTextsByQuarterAndCancels()
-        Dim home As String = NewHome()
-        Dim out As String = RunHostIn(home, Xyz, False, Acad, "USEBRACKETS", "No", "AutoZProcessing", "ArrayListBox=DESIGN", "OKButton", "AbortButton")
+        ' Quarter "up-left" and Offset 2 set in the palette first.
+        Dim out As String = RunHost(Xyz, False, Acad, "AutoZProcessing", "ArrayListBox=DESIGN", "OKButton", "AbortButton",
+                                    "XYZDIFFERENCES", "@paramDataGridView[1,10]=Вверху слева", "@paramDataGridView[1,2]=2",
+                                    "AutoZProcessing", "ArrayListBox=DESIGN", "OKButton", "ArrayListBox=SURVEY", "OKButton")
         Assert.Contains(Cancelled, out)
-        ' Quarter 1 (up-left) and Offset 2, as set in the palette.
-        Dim cfg As String = Directory.GetFiles(home, "user.config", SearchOption.AllDirectories).Single()
-        Dim text As String = File.ReadAllText(cfg)
-        text = Regex.Replace(text, "(""Quarter"" serializeAs=""String"">\s*<value>)[^<]*", "${1}1")
-        File.WriteAllText(cfg, Regex.Replace(text, "(""Offset"" serializeAs=""String"">\s*<value>)[^<]*", "${1}2"))
-        out = RunHostIn(home, Xyz, False, Acad, "AutoZProcessing", "ArrayListBox=DESIGN", "OKButton", "ArrayListBox=SURVEY", "OKButton")
         Assert.Empty(Records(out, "LWPOLYLINE"))
         Dim z As List(Of String) = Texts(out, ZLayer)
         Assert.Equal("+20 -15", Values(out, ZLayer))
