@@ -425,7 +425,6 @@ Namespace Autodesk.AutoCAD.EditorInput
                     WriteMessage(vbLf & "Требуется ALL, рамка ""x1,y1 x2,y2"" или ключевое слово.")
                     Continue Do
                 End If
-                Dim before As Integer = chosen.Count
                 chosen = chosen.Union(found).ToList()
                 WriteMessage(vbLf & "Найдено: " & found.Count & ", всего: " & chosen.Count)
             Loop
