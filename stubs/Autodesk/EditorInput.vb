@@ -145,9 +145,6 @@ Namespace Autodesk.AutoCAD.EditorInput
     Public Class PromptDoubleOptions
         Inherits PromptOptions
 
-        Public Property AllowNegative As Boolean = True
-        Public Property AllowZero As Boolean = True
-
         Public Sub New(message As String)
             MyBase.New(message)
         End Sub
@@ -157,8 +154,6 @@ Namespace Autodesk.AutoCAD.EditorInput
         Inherits PromptOptions
 
         Public Property MessageForAdding As String
-        Public Property MessageForRemoval As String
-        Public Property SingleOnly As Boolean
 
         Public Sub New()
             MyBase.New("")
@@ -222,17 +217,7 @@ Namespace Autodesk.AutoCAD.EditorInput
         End Sub
     End Class
 
-    Public Class SelectedObject
-        Public ReadOnly Property ObjectId As ObjectId
-
-        Public Sub New(id As ObjectId)
-            ObjectId = id
-        End Sub
-    End Class
-
     Public Class SelectionSet
-        Implements IEnumerable
-
         Private ReadOnly ids As List(Of ObjectId)
 
         Private Sub New(ids As IEnumerable(Of ObjectId))
@@ -251,10 +236,6 @@ Namespace Autodesk.AutoCAD.EditorInput
 
         Public Function GetObjectIds() As ObjectId()
             Return ids.ToArray()
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return ids.Select(Function(i) New SelectedObject(i)).GetEnumerator()
         End Function
     End Class
 
@@ -405,28 +386,17 @@ Namespace Autodesk.AutoCAD.EditorInput
             Return New PromptSelectionResult(PromptStatus.OK, SelectionSet.FromObjectIds(ids))
         End Function
 
-        Public Function GetSelection() As PromptSelectionResult
-            Return GetSelection(New PromptSelectionOptions(), Nothing)
-        End Function
-
-        Public Function GetSelection(filter As SelectionFilter) As PromptSelectionResult
-            Return GetSelection(New PromptSelectionOptions(), filter)
-        End Function
-
-        Public Function GetSelection(options As PromptSelectionOptions) As PromptSelectionResult
-            Return GetSelection(options, Nothing)
-        End Function
-
         ''' <summary>
         ''' Selection: lines of "ALL" or a window "x1,y1 x2,y2" add entities until an empty line. A
         ''' keyword raises SelectionTextInput; an exception its handler throws ends the selection
-        ''' and reaches the caller, as in the host.
+        ''' and reaches the caller, as in the host. The keywords are not added to the prompt: the
+        ''' caller writes them into its message.
         ''' </summary>
         Public Function GetSelection(options As PromptSelectionOptions, filter As SelectionFilter) As PromptSelectionResult
             Dim chosen As New List(Of ObjectId)
             Dim message As String = If(options.MessageForAdding, If(options.Message, ""))
             If String.IsNullOrEmpty(message) Then message = "Выберите объекты: "
-            Dim prompt As New PromptPointOptions(message) With {.AppendKeywordsToMessage = True, .KeywordsFrom = options.Keywords}
+            Dim prompt As New PromptPointOptions(message) With {.KeywordsFrom = options.Keywords}
             Do
                 Dim answer As String = HostConsole.Ask(vbLf & prompt.PromptText())
                 If IsCancel(answer) Then Return New PromptSelectionResult(PromptStatus.Cancel, Nothing)
@@ -455,10 +425,8 @@ Namespace Autodesk.AutoCAD.EditorInput
                     WriteMessage(vbLf & "Требуется ALL, рамка ""x1,y1 x2,y2"" или ключевое слово.")
                     Continue Do
                 End If
-                Dim before As Integer = chosen.Count
                 chosen = chosen.Union(found).ToList()
                 WriteMessage(vbLf & "Найдено: " & found.Count & ", всего: " & chosen.Count)
-                If options.SingleOnly AndAlso chosen.Count > 0 Then Exit Do
             Loop
             If chosen.Count = 0 Then Return New PromptSelectionResult(PromptStatus.Error, Nothing)
             Return New PromptSelectionResult(PromptStatus.OK, SelectionSet.FromObjectIds(chosen.ToArray()))
