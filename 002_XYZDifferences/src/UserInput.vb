@@ -344,7 +344,6 @@ Public Class UserInput
         With pdo
             .Message = vbLf & "Введите проектную отметку или: "
             .AllowNone = False
-            .AppendKeywordsToMessage = True
             .Keywords.Add(keyword)
             .Keywords.Add("Pick")
             .Keywords.Default = keyword

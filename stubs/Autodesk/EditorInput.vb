@@ -142,11 +142,13 @@ Namespace Autodesk.AutoCAD.EditorInput
         End Sub
     End Class
 
+    ''' <summary> A number prompt shows its keywords (and the default) after its message. </summary>
     Public Class PromptDoubleOptions
         Inherits PromptOptions
 
         Public Sub New(message As String)
             MyBase.New(message)
+            AppendKeywordsToMessage = True
         End Sub
     End Class
 
