@@ -129,7 +129,7 @@ Namespace StandIn
         ''' end of input the form's cancel button is clicked (or the form closed).
         ''' </summary>
         Public Shared Function ShowModal(form As Form, owner As IWin32Window) As DialogResult
-            Output.WriteLine("[Диалог: " & form.Text & "]")
+            Output.WriteLine(vbLf & "[Диалог: " & form.Text & "]")
             For Each lb As ListBox In AllControls(form).OfType(Of ListBox)()
                 Output.WriteLine("[" & lb.Name & ": " & String.Join("; ", lb.Items.Cast(Of Object)()) & "]")
             Next
