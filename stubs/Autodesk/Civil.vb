@@ -85,7 +85,6 @@ Namespace Autodesk.Civil.DatabaseServices
         Public Property PointNumber As UInteger
         Public Property RawDescription As String = ""
         Public Property LabelStyleId As ObjectId
-        Public Property StyleId As ObjectId
         Private loc As Point3d
 
         Friend Overrides ReadOnly Property DxfName As String
@@ -267,10 +266,6 @@ Namespace Autodesk.Civil.DatabaseServices
         Public Sub SetQuery(query As PointGroupQuery)
             Me.query = DirectCast(query, StandardPointGroupQuery)
         End Sub
-
-        Public Function GetQuery() As PointGroupQuery
-            Return query
-        End Function
 
         ''' <summary> Takes the points that the query names now. </summary>
         Public Sub Update()

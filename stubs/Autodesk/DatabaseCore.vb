@@ -44,12 +44,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Get
         End Property
 
-        Public ReadOnly Property IsValid As Boolean
-            Get
-                Return Target IsNot Nothing AndAlso Target.Database IsNot Nothing
-            End Get
-        End Property
-
         Public ReadOnly Property Database As Database
             Get
                 Return If(Target Is Nothing, Nothing, Target.Database)
@@ -60,11 +54,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             If Target Is Nothing Then Throw New Exception(ErrorStatus.NotInDatabase, "Null object id")
             If Target.IsErased Then Throw New Exception(ErrorStatus.WasErased, "Object was erased")
             Return Target
-        End Function
-
-        Public Function GetObject(mode As OpenMode, openErased As Boolean) As DBObject
-            If openErased AndAlso Target IsNot Nothing Then Return Target
-            Return GetObject(mode)
         End Function
 
         Public Shared Operator =(a As ObjectId, b As ObjectId) As Boolean
@@ -145,12 +134,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Get
         End Property
 
-        Public ReadOnly Property OwnerId As ObjectId
-            Get
-                Return If(Owner Is Nothing, ObjectId.Null, Owner.ObjectId)
-            End Get
-        End Property
-
         Public ReadOnly Property IsErased As Boolean
             Get
                 Return erasedFlag
@@ -158,9 +141,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Property
 
         Public Sub UpgradeOpen()
-        End Sub
-
-        Public Sub DowngradeOpen()
         End Sub
 
         Public Sub [Erase]()
@@ -231,16 +211,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return If(Stack.Count = 0, Nothing, Stack(Stack.Count - 1))
             End Get
         End Property
-
-        Public ReadOnly Property NumberOfActiveTransactions As Integer
-            Get
-                Return Stack.Count
-            End Get
-        End Property
-
-        Public Function GetObject(id As ObjectId, mode As OpenMode) As DBObject
-            Return id.GetObject(mode)
-        End Function
     End Class
 
     ''' <summary>
@@ -262,10 +232,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         Public Function GetObject(id As ObjectId, mode As OpenMode) As DBObject
             Return id.GetObject(mode)
-        End Function
-
-        Public Function GetObject(id As ObjectId, mode As OpenMode, openErased As Boolean) As DBObject
-            Return id.GetObject(mode, openErased)
         End Function
 
         Public Sub AddNewlyCreatedDBObject(obj As DBObject, add As Boolean)

@@ -27,13 +27,9 @@ Namespace Autodesk.AutoCAD.EditorInput
 
     Public Class Keyword
         Public ReadOnly Property GlobalName As String
-        Public ReadOnly Property LocalName As String
-        Public Property DisplayName As String
 
         Public Sub New(globalName As String)
             Me.GlobalName = globalName
-            LocalName = globalName
-            DisplayName = globalName
         End Sub
     End Class
 
@@ -47,14 +43,6 @@ Namespace Autodesk.AutoCAD.EditorInput
 
         Public Sub Add(globalName As String)
             list.Add(New Keyword(globalName))
-        End Sub
-
-        Public Sub Add(globalName As String, localName As String)
-            list.Add(New Keyword(globalName))
-        End Sub
-
-        Public Sub Add(globalName As String, localName As String, displayName As String)
-            list.Add(New Keyword(globalName) With {.DisplayName = displayName})
         End Sub
 
         Public ReadOnly Property Count As Integer
@@ -81,7 +69,7 @@ Namespace Autodesk.AutoCAD.EditorInput
 
         Friend Function Display() As String
             If list.Count = 0 Then Return ""
-            Dim s As String = "[" & String.Join("/", list.Select(Function(k) k.DisplayName)) & "]"
+            Dim s As String = "[" & String.Join("/", list.Select(Function(k) k.GlobalName)) & "]"
             If [Default] IsNot Nothing Then s &= " <" & [Default] & ">"
             Return s
         End Function
@@ -126,8 +114,6 @@ Namespace Autodesk.AutoCAD.EditorInput
     Public Class PromptPointOptions
         Inherits PromptOptions
 
-        Public Property UseBasePoint As Boolean
-        Public Property BasePoint As Point3d
 
         Public Sub New(message As String)
             MyBase.New(message)

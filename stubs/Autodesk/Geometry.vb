@@ -5,7 +5,6 @@ Namespace Autodesk.AutoCAD.Geometry
     Public Class Tolerance
         Public Shared ReadOnly Property [Global] As New Tolerance()
         Public ReadOnly Property EqualPoint As Double = 0.0000000001
-        Public ReadOnly Property EqualVector As Double = 0.000000000001
     End Class
 
     Public Structure Point2d

@@ -44,12 +44,6 @@ Namespace Autodesk.AutoCAD.GraphicsInterface
 
         Public Shared ReadOnly Property CurrentTransientManager As New TransientManager()
 
-        Public ReadOnly Property Transients As IReadOnlyList(Of DBObject)
-            Get
-                Return shown
-            End Get
-        End Property
-
         Public Function AddTransient(obj As DBObject, mode As TransientDrawingMode, subDrawingMode As Integer, viewportNumbers As IntegerCollection) As Boolean
             shown.Add(obj)
             Return True
