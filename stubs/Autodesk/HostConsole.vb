@@ -45,10 +45,17 @@ Namespace StandIn
             t.Start()
         End Sub
 
-        ''' <summary> Takes the next line if one is there; keeps WinForms windows responsive meanwhile. </summary>
-        Public Shared Function WaitLine(ByRef line As String) As Boolean
+        ''' <summary>
+        ''' Takes the next line (a command queued by SendStringToExecute first, when takePending);
+        ''' keeps WinForms windows responsive meanwhile. False at the end of input.
+        ''' </summary>
+        Public Shared Function WaitLine(ByRef line As String, Optional takePending As Boolean = False) As Boolean
             Dim src As LineSource = source
             Do
+                If takePending AndAlso PendingCommands.Count > 0 Then
+                    line = PendingCommands.Dequeue()
+                    Return True
+                End If
                 If src.Lines.TryDequeue(line) Then Return True
                 If src.Finished AndAlso src.Lines.IsEmpty Then
                     line = Nothing
@@ -65,21 +72,8 @@ Namespace StandIn
         ''' </summary>
         Public Shared Function NextCommand(prompt As String) As String
             Output.Write(prompt)
-            Dim src As LineSource = source
             Dim line As String = Nothing
-            Do
-                If PendingCommands.Count > 0 Then
-                    line = PendingCommands.Dequeue()
-                    Exit Do
-                End If
-                If src.Lines.TryDequeue(line) Then Exit Do
-                If src.Finished AndAlso src.Lines.IsEmpty Then
-                    Output.WriteLine()
-                    Return Nothing
-                End If
-                Pump()
-                Thread.Sleep(5)
-            Loop
+            WaitLine(line, True)
             Output.WriteLine(line)
             Output.Flush()
             Return line
@@ -231,7 +225,7 @@ Namespace StandIn
                 End If
             End If
             If doubleClick Then
-                GetType(Control).GetMethod("OnDoubleClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(c, New Object() {EventArgs.Empty})
+                RaiseProtected(c, "OnDoubleClick", EventArgs.Empty)
             End If
             Return True
         End Function
@@ -264,13 +258,18 @@ Namespace StandIn
                 Else
                     grid.EditingControl.Text = value
                     Dim e As New System.ComponentModel.CancelEventArgs()
-                    GetType(Control).GetMethod("OnValidating", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(grid.EditingControl, New Object() {e})
+                    RaiseProtected(grid.EditingControl, "OnValidating", e)
                     If e.Cancel Then Return True
                 End If
                 grid.EndEdit()
             End If
             Return True
         End Function
+
+        ''' <summary> Raises a control's event through its protected On... method, as user input does. </summary>
+        Private Shared Sub RaiseProtected(c As Control, onMethod As String, e As EventArgs)
+            GetType(Control).GetMethod(onMethod, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(c, New Object() {e})
+        End Sub
 
         Private Shared Function FindItem(items As ToolStripItemCollection, name As String) As ToolStripItem
             For Each item As ToolStripItem In items

@@ -65,14 +65,15 @@ Public NotInheritable Class Host
         For Each path As String In plugins
             Dim asm As Assembly = Assembly.LoadFrom(path)
             pluginFolders.Add(IO.Path.GetDirectoryName(IO.Path.GetFullPath(path)))
-            For Each t As Type In asm.GetTypes()
+            Dim types As Type() = asm.GetTypes()
+            For Each t As Type In types
                 If GetType(IExtensionApplication).IsAssignableFrom(t) AndAlso Not t.IsAbstract Then
                     Dim app As IExtensionApplication = DirectCast(Activator.CreateInstance(t), IExtensionApplication)
                     app.Initialize()
                     apps.Add(app)
                 End If
             Next
-            For Each t As Type In asm.GetTypes()
+            For Each t As Type In types
                 For Each m As MethodInfo In t.GetMethods(BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.Public)
                     Try
                         For Each a As CommandMethodAttribute In m.GetCustomAttributes(GetType(CommandMethodAttribute), False)
