@@ -287,55 +287,63 @@ Namespace Autodesk.AutoCAD.EditorInput
             Return GetPoint(New PromptPointOptions(message))
         End Function
 
-        Public Function GetPoint(options As PromptPointOptions) As PromptPointResult
+        Private Shared Function TryParseNumber(answer As String, ByRef value As Double) As Boolean
+            Return Double.TryParse(answer.Trim(), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, value)
+        End Function
+
+        Private Delegate Function ValueParser(Of T)(answer As String, ByRef value As T) As Boolean
+
+        ''' <summary>
+        ''' Asks until the answer is usable: cancel; Enter (the default keyword, else None when
+        ''' allowed); a keyword; or a value that parse takes (before keywords when valueFirst).
+        ''' Anything else gets the retry message and the prompt again.
+        ''' </summary>
+        Private Function Read(Of T)(options As PromptOptions, parse As ValueParser(Of T), valueFirst As Boolean, retry As String,
+                                    ByRef text As String, ByRef value As T) As PromptStatus
             Do
                 Dim answer As String = Ask(options)
-                If IsCancel(answer) Then Return New PromptPointResult(PromptStatus.Cancel, Nothing, Nothing)
+                text = Nothing
+                If IsCancel(answer) Then Return PromptStatus.Cancel
                 If answer.Trim().Length = 0 Then
-                    If options.Keywords.Default IsNot Nothing Then Return New PromptPointResult(PromptStatus.Keyword, options.Keywords.Default, Nothing)
-                    If options.AllowNone Then Return New PromptPointResult(PromptStatus.None, "", Nothing)
+                    text = options.Keywords.Default
+                    If text IsNot Nothing Then Return PromptStatus.Keyword
+                    text = ""
+                    If options.AllowNone Then Return PromptStatus.None
                     Continue Do
                 End If
-                Dim kw As String = options.Keywords.Match(answer)
-                If kw IsNot Nothing Then Return New PromptPointResult(PromptStatus.Keyword, kw, Nothing)
-                Dim pt As Point3d
-                If TryParsePoint(answer, pt) Then Return New PromptPointResult(PromptStatus.OK, "", pt)
-                WriteMessage(vbLf & "Требуется точка или ключевое слово.")
+                If valueFirst AndAlso parse(answer, value) Then
+                    text = ""
+                    Return PromptStatus.OK
+                End If
+                text = options.Keywords.Match(answer)
+                If text IsNot Nothing Then Return PromptStatus.Keyword
+                If Not valueFirst AndAlso parse IsNot Nothing AndAlso parse(answer, value) Then
+                    text = ""
+                    Return PromptStatus.OK
+                End If
+                WriteMessage(vbLf & retry)
             Loop
         End Function
 
+        Public Function GetPoint(options As PromptPointOptions) As PromptPointResult
+            Dim text As String = Nothing
+            Dim pt As Point3d
+            Dim status As PromptStatus = Read(Of Point3d)(options, AddressOf TryParsePoint, False, "Требуется точка или ключевое слово.", text, pt)
+            Return New PromptPointResult(status, text, pt)
+        End Function
+
+        ''' <summary> A keyword (or the default one on Enter) comes back with the status OK. </summary>
         Public Function GetKeywords(options As PromptKeywordOptions) As PromptResult
-            Do
-                Dim answer As String = Ask(options)
-                If IsCancel(answer) Then Return New PromptResult(PromptStatus.Cancel, Nothing)
-                If answer.Trim().Length = 0 Then
-                    If options.Keywords.Default IsNot Nothing Then Return New PromptResult(PromptStatus.OK, options.Keywords.Default)
-                    If options.AllowNone Then Return New PromptResult(PromptStatus.None, "")
-                    Continue Do
-                End If
-                Dim kw As String = options.Keywords.Match(answer)
-                If kw IsNot Nothing Then Return New PromptResult(PromptStatus.OK, kw)
-                WriteMessage(vbLf & "Неверный выбор ключевого слова.")
-            Loop
+            Dim text As String = Nothing
+            Dim status As PromptStatus = Read(Of Object)(options, Nothing, False, "Неверный выбор ключевого слова.", text, Nothing)
+            Return New PromptResult(If(status = PromptStatus.Keyword, PromptStatus.OK, status), text)
         End Function
 
         Public Function GetDouble(options As PromptDoubleOptions) As PromptDoubleResult
-            Do
-                Dim answer As String = Ask(options)
-                If IsCancel(answer) Then Return New PromptDoubleResult(PromptStatus.Cancel, Nothing, 0)
-                If answer.Trim().Length = 0 Then
-                    If options.Keywords.Default IsNot Nothing Then Return New PromptDoubleResult(PromptStatus.Keyword, options.Keywords.Default, 0)
-                    If options.AllowNone Then Return New PromptDoubleResult(PromptStatus.None, "", 0)
-                    Continue Do
-                End If
-                Dim value As Double
-                If Double.TryParse(answer.Trim(), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, value) Then
-                    Return New PromptDoubleResult(PromptStatus.OK, "", value)
-                End If
-                Dim kw As String = options.Keywords.Match(answer)
-                If kw IsNot Nothing Then Return New PromptDoubleResult(PromptStatus.Keyword, kw, 0)
-                WriteMessage(vbLf & "Требуется число или ключевое слово.")
-            Loop
+            Dim text As String = Nothing
+            Dim value As Double
+            Dim status As PromptStatus = Read(Of Double)(options, AddressOf TryParseNumber, True, "Требуется число или ключевое слово.", text, value)
+            Return New PromptDoubleResult(status, text, value)
         End Function
 
         ''' <summary> Drag: reads a point or keyword; the sampler sees the point before Drag returns. </summary>
