@@ -10,7 +10,7 @@ Public Class DimTests
     Private Shared Function HomeWith(ParamArray settings As String()) As String
         Dim home As String = NewHome()
         RunHostIn(home, Xyz, False, Nothing, "USEBRACKETS", "")
-        Dim file As String = Directory.GetFiles(home, "user.config", SearchOption.AllDirectories).Single()
+        Dim file As String = SettingsFile(home)
         Dim text As String = IO.File.ReadAllText(file)
         For Each s As String In settings
             Dim kv As String() = s.Split("="c)

@@ -69,6 +69,11 @@ Public Module HostRun
         Return home
     End Function
 
+    ''' <summary> The file where the host run in that home saved the plug-ins' settings. </summary>
+    Public Function SettingsFile(home As String) As String
+        Return Directory.GetFiles(home, "user.config", SearchOption.AllDirectories).Single()
+    End Function
+
     Public Function RunHost(plugin As String, civil As Boolean, drawing As String, ParamArray lines As String()) As String
         Return RunHostIn(NewHome(), plugin, civil, drawing, lines)
     End Function

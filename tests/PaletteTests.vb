@@ -4,7 +4,7 @@ Imports System.IO
 Public Class PaletteTests
 
     Private Shared Function Saved(home As String) As String
-        Return File.ReadAllText(Directory.GetFiles(home, "user.config", SearchOption.AllDirectories)(0))
+        Return File.ReadAllText(SettingsFile(home))
     End Function
 
     <Fact>
