@@ -62,6 +62,17 @@ Public Module HostRun
         End Using
     End Function
 
+    ''' <summary> The same in a comma-decimal culture (ru-RU), as on a Russian machine. </summary>
+    Public Function RunHostInCommaCulture(home As String, plugin As String, civil As Boolean, drawing As String, ParamArray lines As String()) As String
+        Dim before As String = Environment.GetEnvironmentVariable("LC_ALL")
+        Environment.SetEnvironmentVariable("LC_ALL", "ru_RU.UTF-8")
+        Try
+            Return RunHostIn(home, plugin, civil, drawing, lines)
+        Finally
+            Environment.SetEnvironmentVariable("LC_ALL", before)
+        End Try
+    End Function
+
     ''' <summary> A fresh settings folder: the plug-ins start from their default settings. </summary>
     Public Function NewHome() As String
         Dim home As String = Path.Combine(Path.GetTempPath(), "xyzhost-" & Guid.NewGuid().ToString("N"))

@@ -18,6 +18,9 @@ Imports StandIn
 
 Public Module Program
     Public Function Main(args As String()) As Integer
+        ' Typed lines and output are UTF-8 whatever the locale, as the host's own text is Unicode.
+        Console.InputEncoding = New Text.UTF8Encoding(False)
+        Console.OutputEncoding = New Text.UTF8Encoding(False)
         Return Host.Run(args, Console.In, Console.Out)
     End Function
 End Module
