@@ -52,6 +52,14 @@ Public Class SdrTests
     End Sub
 
     <Fact>
+    Public Sub SdrImport_ReadsDotDecimalsInACommaCulture()
+        Dim home As String = NewHome()
+        Dim out As String = RunHostInCommaCulture(home, Sdr, True, Nothing, "SDRIMPORT", JobFile(home, "1"))
+        Assert.Contains("Точек импортировано: 6.", out)
+        Assert.Equal("3:1001,5001,99.5:KERB_1", Points(out)(2))
+    End Sub
+
+    <Fact>
     Public Sub SdrExport_Group_WritesSdr33File()
         Dim home As String = NewHome()
         Dim file As String = Path.Combine(home, "g.sdr")

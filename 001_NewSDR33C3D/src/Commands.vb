@@ -338,24 +338,24 @@ Partial Public Class Commands
 
                                     ' Восточная и Северная координаты.
                                     Try
-                                        ' e, n and z are Double, so the trimmed text is converted
-                                        ' implicitly. A blank or non-numeric field throws
-                                        ' InvalidCastException, which only clears the flag. A
+                                        ' e, n and z are read with a dot as the decimal separator,
+                                        ' whatever the culture. A blank or non-numeric field throws
+                                        ' FormatException, which only clears the flag. A
                                         ' field cut short by a short line throws
                                         ' ArgumentOutOfRangeException, which is not caught here
                                         ' and ends the whole import in the outer Catch.
-                                        e = Trim(line.Substring(xPos, length))
-                                        n = Trim(line.Substring(yPos, length))
+                                        e = Double.Parse(Trim(line.Substring(xPos, length)), CultureInfo.InvariantCulture)
+                                        n = Double.Parse(Trim(line.Substring(yPos, length)), CultureInfo.InvariantCulture)
                                         hasCoordinates = -1
-                                    Catch ex As InvalidCastException
+                                    Catch ex As FormatException
                                         hasCoordinates = 0
                                     End Try
 
                                     ' Высотная координата.
                                     Try
-                                        z = Trim(line.Substring(zPos, length))
+                                        z = Double.Parse(Trim(line.Substring(zPos, length)), CultureInfo.InvariantCulture)
                                         hasElevation = -1
-                                    Catch ex As InvalidCastException
+                                    Catch ex As FormatException
                                         hasElevation = 0
                                     End Try
 
@@ -421,18 +421,18 @@ Partial Public Class Commands
 
                                         ' Восточная и Северная координаты.
                                         Try
-                                            e = Trim(line.Substring(xPos, length))
-                                            n = Trim(line.Substring(yPos, length))
+                                            e = Double.Parse(Trim(line.Substring(xPos, length)), CultureInfo.InvariantCulture)
+                                            n = Double.Parse(Trim(line.Substring(yPos, length)), CultureInfo.InvariantCulture)
                                             hasCoordinates = -1
-                                        Catch ex As InvalidCastException
+                                        Catch ex As FormatException
                                             hasCoordinates = 0
                                         End Try
 
                                         ' Высотная координата.
                                         Try
-                                            z = Trim(line.Substring(zPos, length))
+                                            z = Double.Parse(Trim(line.Substring(zPos, length)), CultureInfo.InvariantCulture)
                                             hasElevation = -1
-                                        Catch ex As InvalidCastException
+                                        Catch ex As FormatException
                                             hasElevation = 0
                                         End Try
 
@@ -482,18 +482,18 @@ Partial Public Class Commands
 
                                         ' Восточная и Северная координаты.
                                         Try
-                                            e = Trim(line.Substring(xPos, length))
-                                            n = Trim(line.Substring(yPos, length))
+                                            e = Double.Parse(Trim(line.Substring(xPos, length)), CultureInfo.InvariantCulture)
+                                            n = Double.Parse(Trim(line.Substring(yPos, length)), CultureInfo.InvariantCulture)
                                             hasCoordinates = -1
-                                        Catch ex As InvalidCastException
+                                        Catch ex As FormatException
                                             hasCoordinates = 0
                                         End Try
 
                                         ' Высотная координата.
                                         Try
-                                            z = Trim(line.Substring(zPos, length))
+                                            z = Double.Parse(Trim(line.Substring(zPos, length)), CultureInfo.InvariantCulture)
                                             hasElevation = -1
-                                        Catch ex As InvalidCastException
+                                        Catch ex As FormatException
                                             hasElevation = 0
                                         End Try
 
@@ -544,18 +544,18 @@ Partial Public Class Commands
 
                                     ' Восточная и Северная координаты.
                                     Try
-                                        e = Trim(line.Substring(xPos, length))
-                                        n = Trim(line.Substring(yPos, length))
+                                        e = Double.Parse(Trim(line.Substring(xPos, length)), CultureInfo.InvariantCulture)
+                                        n = Double.Parse(Trim(line.Substring(yPos, length)), CultureInfo.InvariantCulture)
                                         hasCoordinates = -1
-                                    Catch ex As InvalidCastException
+                                    Catch ex As FormatException
                                         hasCoordinates = 0
                                     End Try
 
                                     ' Высотная координата.
                                     Try
-                                        z = Trim(line.Substring(zPos, length))
+                                        z = Double.Parse(Trim(line.Substring(zPos, length)), CultureInfo.InvariantCulture)
                                         hasElevation = -1
-                                    Catch ex As InvalidCastException
+                                    Catch ex As FormatException
                                         hasElevation = 0
                                     End Try
 
