@@ -53,6 +53,17 @@ Public Class PaletteTests
     End Sub
 
     <Fact>
+    Public Sub Grid_TakesDotAndCommaInACommaCulture()
+        Dim home As String = NewHome()
+        Dim out As String = RunHostInCommaCulture(home, Xyz, False, Nothing, "XYZDIFFERENCES", "@paramDataGridView[1,4]",
+                                                  "@paramDataGridView[1,1]=2.5", "@paramDataGridView[1,2]=0,25", "@paramDataGridView[1,1]")
+        Assert.Contains("[paramDataGridView[1,4]: 0,010]", out)
+        Assert.DoesNotContain("Неверный ввод", out)
+        Assert.Contains("[paramDataGridView[1,1]: 2.500]", out)
+        Assert.Matches("name=""Offset""[^>]*>\s*<value>0.25<", Saved(home))
+    End Sub
+
+    <Fact>
     Public Sub Palette_DisablesWhatTheHostCannotRun()
         Dim copy As String = NewHome()
         For Each f As String In Directory.GetFiles(BinFolder)

@@ -73,7 +73,7 @@ Public Class CommandsAndSettings
         VertButton.Text = "Обработка отклонений от вертикальности."
         DimButton.Text = "Обработка отклонений от линейных размеров."
 
-        Me.Font = New Font("SegoeUI", 8)
+        Me.Font = New Font("Segoe UI", 8)
 
         'Определение ячеек таблицы
         Dim unitsCell As New DataGridViewComboBoxCell
@@ -351,10 +351,10 @@ Public Class CommandsAndSettings
             Case 1  'Проверка на масштаб
                 Try
                     ' NumberStyles.AllowDecimalPoint alone rejects signs, spaces and group
-                    ' separators, so a negative entry throws and ends up in the Catch. The result
-                    ' is rounded to 3 decimals and shown with a dot whatever the culture: "2.3456"
-                    ' becomes 2.346 and is shown as "2.346".
-                    cellValue = Math.Round(Double.Parse(editingControl.Text, Globalization.NumberStyles.AllowDecimalPoint), 3)
+                    ' separators, so a negative entry throws and ends up in the Catch. A dot is
+                    ' read as the culture's decimal separator, as the value is shown with a dot
+                    ' whatever the culture: "2.3456" becomes 2.346 and is shown as "2.346".
+                    cellValue = Math.Round(Double.Parse(editingControl.Text.Replace(".", Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator), Globalization.NumberStyles.AllowDecimalPoint), 3)
                     ' Scale must be strictly positive; an entry of 0 shows an alert and restores
                     ' the saved scale.
                     If cellValue > 0 Then
@@ -377,7 +377,7 @@ Public Class CommandsAndSettings
             ' radius excludes it.
             Case 2  'Проверка на отступ графики от проекта
                 Try
-                    cellValue = Math.Round(Double.Parse(editingControl.Text, Globalization.NumberStyles.AllowDecimalPoint), 3)
+                    cellValue = Math.Round(Double.Parse(editingControl.Text.Replace(".", Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator), Globalization.NumberStyles.AllowDecimalPoint), 3)
                     paramDataGridView.Item(columnIndex, rowIndex).Value = cellValue.ToString("F3", Globalization.CultureInfo.InvariantCulture)
                     editingControl.Text = cellValue.ToString("F3", Globalization.CultureInfo.InvariantCulture)
                     My.Settings.Offset = cellValue
@@ -390,7 +390,7 @@ Public Class CommandsAndSettings
 
             Case 4  'Проверка на допуск в плане
                 Try
-                    cellValue = Math.Round(Double.Parse(editingControl.Text, Globalization.NumberStyles.AllowDecimalPoint), 3)
+                    cellValue = Math.Round(Double.Parse(editingControl.Text.Replace(".", Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator), Globalization.NumberStyles.AllowDecimalPoint), 3)
                     paramDataGridView.Item(columnIndex, rowIndex).Value = cellValue.ToString("F3", Globalization.CultureInfo.InvariantCulture)
                     editingControl.Text = cellValue.ToString("F3", Globalization.CultureInfo.InvariantCulture)
                     My.Settings.PlaneTolerance = cellValue
@@ -403,7 +403,7 @@ Public Class CommandsAndSettings
 
             Case 6  'Проверка на допуск вверх
                 Try
-                    cellValue = Math.Round(Double.Parse(editingControl.Text, Globalization.NumberStyles.AllowDecimalPoint), 3)
+                    cellValue = Math.Round(Double.Parse(editingControl.Text.Replace(".", Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator), Globalization.NumberStyles.AllowDecimalPoint), 3)
                     paramDataGridView.Item(columnIndex, rowIndex).Value = cellValue.ToString("F3", Globalization.CultureInfo.InvariantCulture)
                     editingControl.Text = cellValue.ToString("F3", Globalization.CultureInfo.InvariantCulture)
                     My.Settings.TopTolerance = cellValue
@@ -417,7 +417,7 @@ Public Class CommandsAndSettings
             ' Row 8 is the bottom tolerance value.
             Case 8
                 Try
-                    cellValue = Math.Round(Double.Parse(editingControl.Text, Globalization.NumberStyles.AllowDecimalPoint), 3)
+                    cellValue = Math.Round(Double.Parse(editingControl.Text.Replace(".", Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator), Globalization.NumberStyles.AllowDecimalPoint), 3)
                     paramDataGridView.Item(columnIndex, rowIndex).Value = cellValue.ToString("F3", Globalization.CultureInfo.InvariantCulture)
                     editingControl.Text = cellValue.ToString("F3", Globalization.CultureInfo.InvariantCulture)
                     My.Settings.BottomTolerance = cellValue
@@ -431,7 +431,7 @@ Public Class CommandsAndSettings
             ' Row 9 is the search radius, which like scale must be greater than zero.
             Case 9
                 Try
-                    cellValue = Math.Round(Double.Parse(editingControl.Text, Globalization.NumberStyles.AllowDecimalPoint), 3)
+                    cellValue = Math.Round(Double.Parse(editingControl.Text.Replace(".", Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator), Globalization.NumberStyles.AllowDecimalPoint), 3)
                     If cellValue > 0 Then
                         paramDataGridView.Item(columnIndex, rowIndex).Value = cellValue.ToString("F3", Globalization.CultureInfo.InvariantCulture)
                         editingControl.Text = cellValue.ToString("F3", Globalization.CultureInfo.InvariantCulture)
