@@ -101,6 +101,9 @@ Public Class ManualCommandsTests
                      Calculations.GetColorOfPlaneDifference(10, 10.01, 1000, 0.01)})
         Assert.Equal({1, 7}, {Calculations.GetColorOfPlaneDifference(New Point3d(5, 0, 0), New Point3d(5, 0.015, 3), 1000, 0.01),
                      Calculations.GetColorOfPlaneDifference(New Point3d(5, 0, 0), New Point3d(5, 0.015, 3), 100, 0.02)})
+        ' In centimetres a difference equal to the tolerance stays 7 too.
+        Assert.Equal({7, 7}, {Calculations.GetColorOfPlaneDifference(10, 10.57, 100, 0.57),
+                     Calculations.GetColorOfPlaneDifference(New Point3d(5, 0, 0), New Point3d(5, 0.57, 3), 100, 0.57)})
         ' Top tolerance judges only points above, bottom only points below.
         Assert.Equal({1, 7, 7, 1}, {Calculations.GetColorOfZDifference(5, 5.02, 1000, True, 0.01, False, 0),
                      Calculations.GetColorOfZDifference(5, 4.98, 1000, True, 0.01, False, 0),

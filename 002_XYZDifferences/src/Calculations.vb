@@ -170,7 +170,8 @@ Public Class Calculations
         End Select
         ' The test is strict, so a value equal to the tolerance stays 7. With units 100, 0.034
         ' becomes 3, and a tolerance of 0.03 also becomes 3, so the result is 7.
-        If Math.Round(Math.Abs(calculatedValue), 3) > planeToleranceValue Then
+        ' The scaled tolerance is rounded like the value, as 0.57 × 100 gives 56.99999999999999.
+        If Math.Round(Math.Abs(calculatedValue), 3) > Math.Round(planeToleranceValue, 3) Then
             GetColorOfPlaneDifference = 1
         End If
     End Function
@@ -198,7 +199,7 @@ Public Class Calculations
                 calculatedValue = Math.Round(calculatedValue, 3)
         End Select
         ' The test is strict, so a distance exactly at the tolerance stays 7.
-        If Math.Round(Math.Abs(calculatedValue), 3) > tolerance Then
+        If Math.Round(Math.Abs(calculatedValue), 3) > Math.Round(tolerance, 3) Then
             GetColorOfPlaneDifference = 1
         End If
     End Function
