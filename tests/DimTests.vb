@@ -105,6 +105,15 @@ Public Class DimTests
     End Sub
 
     <Fact>
+    Public Sub DimProcessing_ImportsTheStyleIntoADrawingThatHasTheBlock()
+        Dim block As String = String.Join(vbLf, File.ReadAllLines(Path.Combine(BinFolder, "Extensions", "blocks.dwg")).Where(Function(l) Not l.StartsWith("DIMSTYLE|")))
+        Dim out As String = RunHost(Xyz, False, block, "DimProcessing", "0,0", "10,0", "5,-2", "5.01,-2.015", "7,-3", "^C")
+        Assert.DoesNotContain("Сбой загрузки", out)
+        Assert.Single(Style(out, "Метры@1.000"))
+        Assert.Equal(Field(Style(out, "Миллиметры@1.000").Single(), "h"), Field(Records(out, "DATABASE").Single(), "dimstyle"))
+    End Sub
+
+    <Fact>
     Public Sub DimProcessing_StopsOnSidesZeroDesignAndUnreadableBlocks()
         Dim out As String = RunHost(Xyz, False, Nothing, "DimProcessing", "0,0", "10,0", "5,2", "5,-2",
                                     "DimProcessing", "0,0", "10,0", "5,0", "5,1")

@@ -64,7 +64,7 @@ Public Class Infrastructure
                         blocksDb.ReadDwgFile(blockPath, FileOpenMode.OpenForReadAndReadShare, True, Nothing)
 
                         Dim idBT As ObjectId
-                        idBT = XYZDifferences.db.Insert(blockPath, blocksDb, False)
+                        idBT = XYZDifferences.db.Insert(blockName, blocksDb, False)
                     End Using
                 End If
                 trans.Commit()
@@ -94,7 +94,7 @@ Public Class Infrastructure
                         dimStyleDb.ReadDwgFile(dimsPath, FileOpenMode.OpenForReadAndReadShare, True, Nothing)
 
                         Dim idBT As ObjectId
-                        idBT = XYZDifferences.db.Insert(dimsPath, dimStyleDb, False)
+                        idBT = XYZDifferences.db.Insert(dimName, dimStyleDb, False)
                     End Using
                 End If
                 trans.Commit()

@@ -249,9 +249,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         ''' <summary>
         ''' Copies the layers, dimension styles and block definitions (with their entities) of the
         ''' source drawing that this one lacks; the source's model space, if it holds anything,
-        ''' becomes a block named sourceName, whose id is returned (else the null id).
+        ''' becomes a block named sourceName, whose id is returned (else the null id). A name that
+        ''' no symbol may bear (a path, say) is refused, as the host does.
         ''' </summary>
         Public Function Insert(sourceName As String, source As Database, preserveSourceDatabase As Boolean) As ObjectId
+            If sourceName.IndexOfAny("<>/\"":;?*|,=`".ToCharArray()) >= 0 Then Throw New Exception(ErrorStatus.InvalidInput, "Invalid block name: " & sourceName)
             Dim bag As StandIn.PropertyBag = Nothing
             For Each layer As SymbolTableRecord In source.LayerTable.Records.Where(Function(r) Not r.IsErased)
                 If Not LayerTable.Has(layer.Name) Then LayerTable.Add(DirectCast(CopyOf(layer, bag), SymbolTableRecord))
