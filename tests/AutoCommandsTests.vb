@@ -66,10 +66,12 @@ Public Class AutoCommandsTests
     <Fact>
     Public Sub AutoPerpZ_AnnotatesEverySelectedPointOrEndsOnCancel()
         Dim out As String = RunHost(Xyz, False, Acad, "AutoPerpZProcessing", "0,12,5", "40,12,5", "0,0", "0,0 100,100", "",
-                                    "AutoPerpZProcessing", "0,12,5", "40,12,5", "", "^C")
-        Assert.Equal(6, Records(out, "LWPOLYLINE").Count)
-        Assert.Equal(6, Texts(out, ZLayer).Count)
-        Assert.Contains("+20 -15 ~0", Values(out, ZLayer))
+                                    "AutoPerpZProcessing", "0,12,5", "40,12,5", "", "^C",
+                                    "AutoPerpZProcessing", "0,10.008,5", "40,10.008,5", "0,0", "19,10.005 21,10.01", "")
+        Assert.Equal(7, Records(out, "LWPOLYLINE").Count)
+        Assert.Equal(7, Texts(out, ZLayer).Count)
+        ' The last point lies on the baseline and keeps its own height.
+        Assert.EndsWith("+20 -15 ~0 -15", Values(out, ZLayer))
         Assert.Contains(Cancelled, out)
     End Sub
 

@@ -57,8 +57,10 @@ Public Class ManualCommandsTests
 
     <Fact>
     Public Sub CustomPerpZ_DrawsThePerpendicularArrowAndTheHeightAgainstTheBaselineStart()
-        Dim out As String = RunHost(Xyz, False, Nothing, "CustomPerpZProcessing", "0,0,10", "10,0,10", "5,5", "5,0.015,10.02", "3,3", "^C")
-        Assert.Equal({XyLayer & " 7 5,0,0,0,0;5,1,0,0.4,0;5,2,0,0,0"}, Arrows(out))
+        Dim out As String = RunHost(Xyz, False, Nothing, "CustomPerpZProcessing", "0,0,10", "10,0,10", "5,5", "5,0.015,10.02", "3,3", "8,0,10.03", "4,4", "^C")
+        Assert.Equal({XyLayer & " 7 5,0,0,0,0;5,1,0,0.4,0;5,2,0,0,0", XyLayer & " 7 8,0,0,0,0;8,1,0,0.4,0;8,2,0,0,0"}, Arrows(out))
+        ' A point on the baseline keeps its own height.
+        Assert.Equal("4,4,0", R(Field(Text(out, "+30"), "position")))
         Assert.Equal("6,1.05,0", R(Field(Text(out, "15"), "alignment")))
         Dim z As String = Text(out, "+20")
         Assert.Equal({ZLayer, "3,3,0", "4.712"}, {Field(z, "layer"), R(Field(z, "position")), R(Field(z, "rotation"))})

@@ -1396,16 +1396,15 @@ Public Class XYZDifferences
 
                         'При расположении точки на базовой линии
                         'данные отклонения в плане не строятся
-                        If Math.Sqrt((perpPt.X - surveyPt.X) ^ 2 + (perpPt.Y - surveyPt.Y) ^ 2) = 0.0# Then
-                            surveyPt = GetFakePerpendicularPoint(baseLineAPt, baseLineBPt, perpPt)
+                        If Math.Round(Math.Sqrt((perpPt.X - surveyPt.X) ^ 2 + (perpPt.Y - surveyPt.Y) ^ 2), 3) = 0.0# Then
+                            surveyPt = GetFakePerpendicularPoint(baseLineAPt, baseLineBPt, New Point3d(perpPt.X, perpPt.Y, surveyPt.Z))
                         End If
 
                         'Вертикальные отклонения
                         Dim designZ As String
                         ' The design elevation is the Z of the first baseline point. The second
                         ' point's Z is not used, so the baseline is treated as level. This is read
-                        ' after the substitution above, so for a point on the baseline it is the Z
-                        ' of the point that GetFakePerpendicularPoint returns.
+                        ' after the substitution above, whose point keeps the survey point's Z.
                         designZ = GetDifference(baseLineAPt.Z, surveyPt.Z, units)
                         'Знаки вертикальных отклонений
                         Dim dOfZSign As String
@@ -1659,7 +1658,7 @@ Public Class XYZDifferences
                             'При расположении точки на базовой линии
                             'данные отклонения в плане не строятся
                             If Math.Round(Math.Sqrt((perpPt.X - surveyPt.X) ^ 2 + (perpPt.Y - surveyPt.Y) ^ 2), 3) = 0.0# Then
-                                surveyPt = GetFakePerpendicularPoint(baseLineAPt, baseLineBPt, perpPt)
+                                surveyPt = GetFakePerpendicularPoint(baseLineAPt, baseLineBPt, New Point3d(perpPt.X, perpPt.Y, surveyPt.Z))
                             End If
 
                             'Отображение линейных отклонений
@@ -1671,7 +1670,7 @@ Public Class XYZDifferences
                             'Расчет проектного значения и фактического отклонения по высоте
                             Dim designZ As String
                             ' The height is taken after a point lying on the baseline has been
-                            ' replaced, so in that case it is the substitute point's Z.
+                            ' replaced; the substitute point keeps the survey point's Z.
                             designZ = GetDifference(baseLineAPt.Z, surveyPt.Z, units)
                             'Знаки вертикальных отклонений
                             Dim dOfZSign As String
@@ -1732,7 +1731,7 @@ Public Class XYZDifferences
                             'При расположении точки на базовой линии
                             'проекцию не требуется строить
                             If Math.Round(Math.Sqrt((perpPt.X - surveyPt.X) ^ 2 + (perpPt.Y - surveyPt.Y) ^ 2), 3) = 0.0# Then
-                                surveyPt = GetFakePerpendicularPoint(baseLineAPt, baseLineBPt, perpPt)
+                                surveyPt = GetFakePerpendicularPoint(baseLineAPt, baseLineBPt, New Point3d(perpPt.X, perpPt.Y, surveyPt.Z))
                             End If
 
                             'Отображение линейных отклонений
