@@ -1,6 +1,6 @@
 Imports System.Text.RegularExpressions
 
-''' <summary> Issue: automatic pairing, point selection, flat level and TIN commands of XYZDifferences. </summary>
+''' <summary> Automatic pairing, point selection, flat level and TIN commands of XYZDifferences. </summary>
 Public Class AutoCommandsTests
 
     ' Three design points; the third has no survey point within the default Radius 0.5.

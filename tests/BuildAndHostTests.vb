@@ -1,4 +1,4 @@
-''' <summary> Issue: both plug-ins load into the host and run their first commands. </summary>
+''' <summary> Both plug-ins load into the host and run their first commands. </summary>
 Public Class BuildAndHostTests
 
     <Fact>

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Text.RegularExpressions
 
-''' <summary> Issue: DimProcessing inserts and drags the linear deviation block; USEBRACKETS. </summary>
+''' <summary> DimProcessing inserts and drags the linear deviation block; USEBRACKETS. </summary>
 Public Class DimTests
 
     Const Layer As String = "0_ОТКЛОНЕНИЯ_ОТ_ЛИНЕЙНЫХ_РАЗМЕРОВ"

@@ -1,7 +1,7 @@
 Imports Autodesk.AutoCAD.Geometry
 Imports XYZDifferences
 
-''' <summary> Issue: the manual XYZDifferences commands draw their deviations (default settings: mm, scale 1, offset 0, tolerances off). </summary>
+''' <summary> The manual XYZDifferences commands draw their deviations (default settings: mm, scale 1, offset 0, tolerances off). </summary>
 Public Class ManualCommandsTests
 
     Const XyLayer As String = "0_ОТКЛОНЕНИЯ_В_ПЛАНЕ"

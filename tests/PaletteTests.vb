@@ -1,6 +1,6 @@
 Imports System.IO
 
-''' <summary> Issue: the XYZDIFFERENCES palette starts the commands and edits the settings. </summary>
+''' <summary> The XYZDIFFERENCES palette starts the commands and edits the settings. </summary>
 Public Class PaletteTests
 
     Private Shared Function Saved(home As String) As String

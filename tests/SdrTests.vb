@@ -1,6 +1,6 @@
 Imports System.IO
 
-''' <summary> Issue 3: SDRIMPORT, SDREXPORT and GetSerialPortNumber of NewSDR33C3D in Civil 3D mode. </summary>
+''' <summary> SDRIMPORT, SDREXPORT and GetSerialPortNumber of NewSDR33C3D in Civil 3D mode. </summary>
 Public Class SdrTests
 
     Private Shared Function F(s As String) As String
