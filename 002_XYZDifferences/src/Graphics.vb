@@ -407,7 +407,7 @@ Public Class Graphics
     ''' <summary>
     ''' Label centred on pt's plan position. Z is set to 0 before the UCS transform.
     ''' </summary>
-    Public Shared Sub DrawZDifferenсe(pt As Point3d _
+    Public Shared Sub DrawZDifference(pt As Point3d _
                                       , layer As String _
                                       , zDiff As String _
                                       , zSign As String _
@@ -444,7 +444,7 @@ Public Class Graphics
     ''' Label pushed a distance of offset from pt along the diagonal chosen by quarter, then
     ''' justified so it grows away from pt.
     ''' </summary>
-    Public Shared Sub DrawZDifferenсe(pt As Point3d _
+    Public Shared Sub DrawZDifference(pt As Point3d _
                                           , layer As String _
                                           , quarter As Integer _
                                           , zDiff As String _
@@ -535,7 +535,7 @@ Public Class Graphics
     ''' 0.854 per axis. Unlike the quarter overload, offset is applied per axis rather than along
     ''' the diagonal.
     ''' </summary>
-    Public Shared Sub DrawZDifferenсe(pt As Point3d _
+    Public Shared Sub DrawZDifference(pt As Point3d _
                                           , layer As String _
                                           , xSign As SByte _
                                           , ySign As SByte _

@@ -621,7 +621,7 @@ Public Class XYZDifferences
                                                           Offset, Scale)
 
                                 'Отрисовка фактических точек и вертикальных отклонений
-                                Call DrawZDifferenсe(ptAC, zLayer,
+                                Call DrawZDifference(ptAC, zLayer,
                                                      dOfXSign, dOfYSign,
                                                      designZ, dOfZSign, colordZ,
                                                      Offset, Scale)
@@ -733,7 +733,7 @@ Public Class XYZDifferences
                                                           Offset, Scale)
 
                                 'Отрисовка фактических точек и вертикальных отклонений
-                                Call DrawZDifferenсe(ptAC, zLayer,
+                                Call DrawZDifference(ptAC, zLayer,
                                                      dOfXSign, dOfYSign,
                                                      designZ, dOfZSign, colordZ,
                                                      Offset, Scale)
@@ -1175,7 +1175,7 @@ Public Class XYZDifferences
                                 End If
 
                                 'Отрисовка фактических точек и вертикальных отклонений
-                                Call DrawZDifferenсe(ptAC, zLayer,
+                                Call DrawZDifference(ptAC, zLayer,
                                                      quarter,
                                                      designZ, dOfZSign, colordZ,
                                                      Offset, Scale)
@@ -1261,7 +1261,7 @@ Public Class XYZDifferences
                                 End If
 
                                 'Отрисовка фактических точек и вертикальных отклонений
-                                Call DrawZDifferenсe(ptAC, zLayer,
+                                Call DrawZDifference(ptAC, zLayer,
                                                      quarter,
                                                      designZ, dOfZSign, colordZ,
                                                      Offset, Scale)
@@ -2698,7 +2698,7 @@ Public Class XYZDifferences
                             colordZ = GetColorOfZDifference(designZ, pt1.Z, units, toleranceOnTop, toleranceTop, toleranceOnBottom, toleranceBottom)
 
                             'Отображение вертикальных отклонений
-                            Call DrawZDifferenсe(pt1, zLayer,
+                            Call DrawZDifference(pt1, zLayer,
                                                  designZt, dOfZSign, colordZ,
                                                  Scale)
                         Next
@@ -2772,7 +2772,7 @@ Public Class XYZDifferences
                             colordZ = GetColorOfZDifference(designZ, pt1.Z, units, toleranceOnTop, toleranceTop, toleranceOnBottom, toleranceBottom)
 
                             'Отображение вертикальных отклонений
-                            Call DrawZDifferenсe(pt1, zLayer,
+                            Call DrawZDifference(pt1, zLayer,
                                                  designZt, dOfZSign, colordZ,
                                                  Scale)
                         Next
@@ -2947,7 +2947,7 @@ Public Class XYZDifferences
                     colordZ = GetColorOfZDifference(designZ, surveyPtAC.Z, units, toleranceOnTop, toleranceTop, toleranceOnBottom, toleranceBottom)
 
                     'Отображение вертикальных отклонений
-                    Call DrawZDifferenсe(surveyPtAC, zLayer,
+                    Call DrawZDifference(surveyPtAC, zLayer,
                                          designZt, dOfZSign, colordZ,
                                          Scale)
                 Next
