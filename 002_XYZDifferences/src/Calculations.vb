@@ -2,18 +2,17 @@ Imports Autodesk.AutoCAD.Geometry
 Public Class Calculations
 
     ''' <summary>
-    ''' Returns the difference between two values in inches or feet
+    ''' Returns the difference between two values in millimetres, centimetres or metres
     ''' </summary>
-    ''' <remarks>This is generally used for the calculation of School Block depth differences</remarks>
     Public Shared Function GetDifference(designValue As Double, surveyValue As Double, units As Int16) As String
         Dim distance As String = Nothing
         Select Case units
-            Case 1000 ' int to string (inch)
+            Case 1000 ' int to string (millimetres)
                 ' Rounding to 3 decimals and then scaling gives a whole number. For 10.1234
                 ' against 10.1: 0.0234, then 0.023, then 23. ToString here uses the current
                 ' culture.
                 distance = (Math.Round(Math.Abs(designValue - surveyValue), 3) * units).ToString()
-            Case 100 ' int to string (foot)
+            Case 100 ' int to string (centimetres)
                 ' Rounding to 2 decimals and then scaling: 0.0234 becomes 0.02, then 2.
                 distance = (Math.Round(Math.Abs(designValue - surveyValue), 2) * units).ToString()
             Case 1 ' string with 3 decimal places
@@ -26,18 +25,17 @@ Public Class Calculations
     End Function
 
     ''' <summary>
-    ''' Returns the 2D difference between two points in inches or feet
+    ''' Returns the 2D difference between two points in millimetres, centimetres or metres
     ''' </summary>
-    ''' <remarks>This is generally used for the find horizontal position and calculations</remarks>
     Public Shared Function GetDifference(designPt As Point3d, surveyPt As Point3d, units As Int16) As String
         Dim distance As String = Nothing
         Dim From2d As New Autodesk.AutoCAD.Geometry.Point2d(designPt.X, designPt.Y)
         Dim To2d As New Autodesk.AutoCAD.Geometry.Point2d(surveyPt.X, surveyPt.Y)
         Select Case units
-            Case 1000 ' int to string (inch)
+            Case 1000 ' int to string (millimetres)
                 ' Only X and Y are measured; the heights are ignored.
                 distance = (Math.Round(From2d.GetDistanceTo(To2d), 3) * units).ToString()
-            Case 100 ' int to string (foot)
+            Case 100 ' int to string (centimetres)
                 distance = (Math.Round(From2d.GetDistanceTo(To2d), 2) * units).ToString()
             Case 1 ' string with 3 decimal places
                 distance = Math.Round(From2d.GetDistanceTo(To2d), 3).ToString("F3", System.Globalization.CultureInfo.InvariantCulture)
@@ -48,7 +46,7 @@ Public Class Calculations
     End Function
 
     ''' <summary>
-    ''' Get's the angle of a line.
+    ''' Gets the angle of a line.
     ''' </summary>
     ''' <returns>The angle of the line in radians.</returns>
     Public Shared Function GetVectorAngle(aPt As Point3d, bPt As Point3d) As Double
@@ -80,8 +78,7 @@ Public Class Calculations
         Dim x As Double = pPt.X - K * (bPt.Y - aPt.Y)
         Dim y As Double = pPt.Y + K * (bPt.X - aPt.X)
         ' Z is always 0, whatever the input heights are.
-        Dim returnPoint As New Point3d(x, y, 0)
-        Return returnPoint
+        Return New Point3d(x, y, 0)
     End Function
 
     ''' <summary>
@@ -98,8 +95,7 @@ Public Class Calculations
         End If
         Dim distance As Double = 1
         ' The point is one drawing unit from oPt and keeps oPt's height.
-        Dim returntPoint As New Point3d(oPt.X + distance * Math.Cos(lineAngle), oPt.Y + distance * Math.Sin(lineAngle), oPt.Z)
-        Return returntPoint
+        Return New Point3d(oPt.X + distance * Math.Cos(lineAngle), oPt.Y + distance * Math.Sin(lineAngle), oPt.Z)
     End Function
 
     ''' <summary>
@@ -245,7 +241,7 @@ Public Class Calculations
     ''' <summary>
     ''' Gets the color of a value with a height
     ''' </summary>
-    Public Shared Function GetColorOfZDifference(designValue As Double, surveyValue As Double, units As Int16, useTopTolerance As Boolean, topToleranceValue As Double, useBottomTolerance As Boolean, BottomToleranceValue As Double) As Integer
+    Public Shared Function GetColorOfZDifference(designValue As Double, surveyValue As Double, units As Int16, useTopTolerance As Boolean, topToleranceValue As Double, useBottomTolerance As Boolean, bottomToleranceValue As Double) As Integer
         Dim calculatedValue As Double = Math.Abs(designValue - surveyValue)
         GetColorOfZDifference = 7
         'number rounding
@@ -253,11 +249,11 @@ Public Class Calculations
             Case 1000
                 calculatedValue = Math.Round(calculatedValue, 3) * units
                 topToleranceValue = (topToleranceValue * units)
-                BottomToleranceValue = (BottomToleranceValue * units)
+                bottomToleranceValue = (bottomToleranceValue * units)
             Case 100
                 calculatedValue = Math.Round(calculatedValue, 2) * units
                 topToleranceValue = (Math.Round(topToleranceValue, 2)) * units
-                BottomToleranceValue = (Math.Round(BottomToleranceValue, 2)) * units
+                bottomToleranceValue = (Math.Round(bottomToleranceValue, 2)) * units
             Case 1
                 calculatedValue = Math.Round(calculatedValue, 3)
             Case Else
@@ -275,7 +271,7 @@ Public Class Calculations
         End If
         If useBottomTolerance Then
             If surveyValue < designValue Then
-                If calculatedValue > BottomToleranceValue Then
+                If calculatedValue > bottomToleranceValue Then
                     GetColorOfZDifference = 1
                 End If
             End If
@@ -283,12 +279,12 @@ Public Class Calculations
     End Function
 
     ''' <summary>
-    ''' Gets the last vertex of a shape. If your shape isnt a rectangle the you have issues
+    ''' Gets the last vertex of a shape. If your shape isn't a rectangle, the result is wrong
     ''' </summary>
     ''' <param name="a">First Vertex</param>
     ''' <param name="b">Second Vertex</param>
     ''' <param name="c">Third Vertex</param>
-    Public Shared Function GetLastVertexOfRestangle(a As Point3d, b As Point3d, c As Point3d) As Point3d
+    Public Shared Function GetLastVertexOfRectangle(a As Point3d, b As Point3d, c As Point3d) As Point3d
         Dim Dab As Double = (Math.Pow((b.X - a.X), 2) + Math.Pow((b.Y - a.Y), 2))
         Dim Dbc As Double = (Math.Pow((c.X - b.X), 2) + Math.Pow((c.Y - b.Y), 2))
         Dim Dca As Double = (Math.Pow((a.X - c.X), 2) + Math.Pow((a.Y - c.Y), 2))

@@ -3042,7 +3042,7 @@ Public Class XYZDifferences
         End With
 
         Dim tmpLine1 As New Line(desDimPt.TransformBy(ed.CurrentUserCoordinateSystem),
-                                 GetLastVertexOfRestangle(desDimPt, desDimBasePt, endPt).TransformBy(ed.CurrentUserCoordinateSystem))
+                                 GetLastVertexOfRectangle(desDimPt, desDimBasePt, endPt).TransformBy(ed.CurrentUserCoordinateSystem))
         With tmpLine1
             .ColorIndex = 7
             .Linetype = "JIS_02_1.0"
