@@ -75,7 +75,7 @@ Public Class Graphics
             eraseEntity.Erase()
 
             Dim dbTextR As DBText = New DBText
-            Dim point_XR As Point3d
+            Dim textPosition As Point3d
             ' Short labels (under 1.5*scale wide) centre on the arrow midpoint at 1*scale. Longer
             ' ones centre at (width + 0.5*scale)/2, so the text starts 0.25*scale past the arrow
             ' start. Both give 1*scale at exactly 1.5*scale, so the label does not jump at the
@@ -84,19 +84,19 @@ Public Class Graphics
             If extRight < 1.5 * scale Then
                 ' The label sits one scale on the -ySign side, opposite the Y arrow, so the two
                 ' labels stay apart.
-                point_XR = New Point3d(designPt.X + xSign * 1 * scale + xSign * offset, _
+                textPosition = New Point3d(designPt.X + xSign * 1 * scale + xSign * offset, _
                                             designPt.Y - ySign * 1 * scale, 0)
             Else
-                point_XR = New Point3d(designPt.X + xSign * ((extRight + 0.5 * scale) / 2) + xSign * offset, designPt.Y - ySign * 1 * scale, 0)
+                textPosition = New Point3d(designPt.X + xSign * ((extRight + 0.5 * scale) / 2) + xSign * offset, designPt.Y - ySign * 1 * scale, 0)
             End If
             With dbTextR
-                .Position = point_XR
+                .Position = textPosition
                 .Height = 1 * scale
                 .TextString = xDiff
                 .ColorIndex = xColor
                 .HorizontalMode = TextHorizontalMode.TextCenter
                 .VerticalMode = TextVerticalMode.TextVerticalMid
-                .AlignmentPoint = point_XR
+                .AlignmentPoint = textPosition
                 .TransformBy(ed.CurrentUserCoordinateSystem)
                 .Layer = layer
             End With
@@ -136,14 +136,14 @@ Public Class Graphics
             dbTextR = New DBText
             If extRight < 1.5 * scale Then
                 ' The Y label sits one scale on the -xSign side, opposite the X arrow.
-                point_XR = New Point3d(designPt.X - xSign * 1 * scale, _
+                textPosition = New Point3d(designPt.X - xSign * 1 * scale, _
                                             designPt.Y + ySign * 1 * scale + ySign * offset, 0)
             Else
-                point_XR = New Point3d(designPt.X - xSign * 1 * scale, designPt.Y + ySign * ((extRight + 0.5 * scale) / 2) + ySign * offset, 0)
+                textPosition = New Point3d(designPt.X - xSign * 1 * scale, designPt.Y + ySign * ((extRight + 0.5 * scale) / 2) + ySign * offset, 0)
             End If
 
             With dbTextR
-                .Position = point_XR
+                .Position = textPosition
                 .Height = 1 * scale
                 .TextString = yDiff
                 .ColorIndex = yColor
@@ -151,7 +151,7 @@ Public Class Graphics
                 .Rotation = PI / 2
                 .HorizontalMode = TextHorizontalMode.TextCenter
                 .VerticalMode = TextVerticalMode.TextVerticalMid
-                .AlignmentPoint = point_XR
+                .AlignmentPoint = textPosition
                 .TransformBy(ed.CurrentUserCoordinateSystem)
                 .Layer = layer
             End With
@@ -219,7 +219,6 @@ Public Class Graphics
 
                 .Layer = layer
                 .ColorIndex = pColor
-                vector = New Vector3d
                 ' Vector straight up (+Z) from oPt, used as the axis for turning the geometry
                 ' built along +X onto the O→P direction.
                 vector = oPt.GetVectorTo(New Point3d(oPt.X, oPt.Y, oPt.Z + 100))
@@ -243,49 +242,48 @@ Public Class Graphics
             End With
             blockTableRecord.AppendEntity(dbText)
             transaction.AddNewlyCreatedDBObject(dbText, True)
-            ' Same width measurement as in DrawPlaneDifferences; extLeft holds the right edge,
-            ' which is the width.
-            Dim extLeft = dbText.Bounds.Value.MaxPoint.X
+            ' Same width measurement as in DrawPlaneDifferences.
+            Dim extRight = dbText.Bounds.Value.MaxPoint.X
             eraseEntity = transaction.GetObject(dbText.ObjectId, OpenMode.ForWrite)
             eraseEntity.Erase()
             Dim dbTextR As DBText = New DBText
-            Dim point_XR As Point3d
+            Dim textPosition As Point3d
             Dim angle As Double
             ' Every branch uses the same angle. The label is set one scale to the −pSign side of
             ' the arrow line, opposite where DrawPerpendicularZDifference puts its label. When
             ' pSign is 0, the label sits on the line itself.
             If drawSide <> 0 Then
                 If pSign <> drawSide Then
-                    If extLeft < 1.5 * scale Then
-                        point_XR = New Point3d(O.X - scale - offset, O.Y - scale * pSign, 0)
+                    If extRight < 1.5 * scale Then
+                        textPosition = New Point3d(O.X - scale - offset, O.Y - scale * pSign, 0)
                     Else
-                        point_XR = New Point3d(O.X - (extLeft + 0.5 * scale) / 2 - offset, O.Y - scale * pSign, 0)
+                        textPosition = New Point3d(O.X - (extRight + 0.5 * scale) / 2 - offset, O.Y - scale * pSign, 0)
                     End If
                     angle = O.GetVectorTo(P).Angle
                 Else
-                    If extLeft < 1.5 * scale Then
-                        point_XR = New Point3d(O.X + scale + offset, O.Y - scale * pSign, 0)
+                    If extRight < 1.5 * scale Then
+                        textPosition = New Point3d(O.X + scale + offset, O.Y - scale * pSign, 0)
                     Else
-                        point_XR = New Point3d(O.X + (extLeft + 0.5 * scale) / 2 + offset, O.Y - scale * pSign, 0)
+                        textPosition = New Point3d(O.X + (extRight + 0.5 * scale) / 2 + offset, O.Y - scale * pSign, 0)
                     End If
                     angle = O.GetVectorTo(P).Angle
                 End If
             Else
-                If extLeft < 1.5 * scale Then
-                    point_XR = New Point3d(O.X + scale + offset, O.Y - scale * pSign, 0)
+                If extRight < 1.5 * scale Then
+                    textPosition = New Point3d(O.X + scale + offset, O.Y - scale * pSign, 0)
                 Else
-                    point_XR = New Point3d(O.X + (extLeft + 0.5 * scale) / 2 + offset, O.Y - scale * pSign, 0)
+                    textPosition = New Point3d(O.X + (extRight + 0.5 * scale) / 2 + offset, O.Y - scale * pSign, 0)
                 End If
                 angle = O.GetVectorTo(P).Angle
 
             End If
             With dbTextR
-                .Position = point_XR
+                .Position = textPosition
                 .Height = scale
                 .TextString = pDiff
                 .HorizontalMode = TextHorizontalMode.TextCenter
                 .VerticalMode = TextVerticalMode.TextVerticalMid
-                .AlignmentPoint = point_XR
+                .AlignmentPoint = textPosition
                 .Layer = layer
                 .ColorIndex = pColor
                 .TransformBy(Matrix3d.Rotation(angle, vector, oPt))
@@ -334,8 +332,7 @@ Public Class Graphics
             Dim O As New Point2d(oPt.X, oPt.Y)
             Dim pSign As SByte = Sign((B.X - A.X) * (P.Y - A.Y) - (B.Y - A.Y) * (P.X - A.X))
 
-            Dim turnVector As Vector3d = New Vector3d
-            turnVector = oPt.GetVectorTo(New Point3d(oPt.X, oPt.Y, oPt.Z + 100))
+            Dim turnVector As Vector3d = oPt.GetVectorTo(New Point3d(oPt.X, oPt.Y, oPt.Z + 100))
 
             Dim eraseEntity As Entity
             Dim dbText As DBText = New DBText
@@ -351,43 +348,43 @@ Public Class Graphics
             blockTableRecord.AppendEntity(dbText)
             transaction.AddNewlyCreatedDBObject(dbText, True)
             ' Same width measurement as above; the measured string includes the zSign prefix.
-            Dim extLeft = dbText.Bounds.Value.MaxPoint.X
+            Dim extRight = dbText.Bounds.Value.MaxPoint.X
             eraseEntity = transaction.GetObject(dbText.ObjectId, OpenMode.ForWrite)
             eraseEntity.Erase()
             Dim dbTextR As DBText = New DBText
-            Dim point_XR As Point3d
+            Dim textPosition As Point3d
             Dim angle As Double
             If drawSide <> 0 Then
                 If pSign <> drawSide Then
-                    If extLeft < 1.5 * scale Then
-                        point_XR = New Point3d(O.X - scale - offset, O.Y + scale * pSign, 0)
+                    If extRight < 1.5 * scale Then
+                        textPosition = New Point3d(O.X - scale - offset, O.Y + scale * pSign, 0)
                     Else
-                        point_XR = New Point3d(O.X - (extLeft + 0.5 * scale) / 2 - offset, O.Y + scale * pSign, 0)
+                        textPosition = New Point3d(O.X - (extRight + 0.5 * scale) / 2 - offset, O.Y + scale * pSign, 0)
                     End If
                     angle = O.GetVectorTo(P).Angle
                 Else
-                    If extLeft < 1.5 * scale Then
-                        point_XR = New Point3d(O.X + scale + offset, O.Y + scale * pSign, 0)
+                    If extRight < 1.5 * scale Then
+                        textPosition = New Point3d(O.X + scale + offset, O.Y + scale * pSign, 0)
                     Else
-                        point_XR = New Point3d(O.X + (extLeft + 0.5 * scale) / 2 + offset, O.Y + scale * pSign, 0)
+                        textPosition = New Point3d(O.X + (extRight + 0.5 * scale) / 2 + offset, O.Y + scale * pSign, 0)
                     End If
                     angle = O.GetVectorTo(P).Angle
                 End If
             Else
-                If extLeft < 1.5 * scale Then
-                    point_XR = New Point3d(O.X + scale + offset, O.Y + scale * pSign, 0)
+                If extRight < 1.5 * scale Then
+                    textPosition = New Point3d(O.X + scale + offset, O.Y + scale * pSign, 0)
                 Else
-                    point_XR = New Point3d(O.X + (extLeft + 0.5 * scale) / 2 + offset, O.Y + scale * pSign, 0)
+                    textPosition = New Point3d(O.X + (extRight + 0.5 * scale) / 2 + offset, O.Y + scale * pSign, 0)
                 End If
                 angle = O.GetVectorTo(P).Angle
             End If
             With dbTextR
-                .Position = point_XR
+                .Position = textPosition
                 .Height = scale
                 .TextString = zSign & zDiff
                 .HorizontalMode = TextHorizontalMode.TextCenter
                 .VerticalMode = TextVerticalMode.TextVerticalMid
-                .AlignmentPoint = point_XR
+                .AlignmentPoint = textPosition
                 .Layer = layer
                 .ColorIndex = zColor
                 .TransformBy(Matrix3d.Rotation(angle, turnVector, oPt))
@@ -567,9 +564,6 @@ Public Class Graphics
                 .Layer = layer
                 .TransformBy(ed.CurrentUserCoordinateSystem)
             End With
-            Dim startPoint As Point2d = New Point2d(pt.X, pt.Y)
-            Dim endPoint As Point2d = New Point2d(pointZ.X, pointZ.Y)
-            Dim angleZ As Double = startPoint.GetVectorTo(endPoint).Angle
             blockTableRecord.AppendEntity(dbText)
             transaction.AddNewlyCreatedDBObject(dbText, True)
             ' Sign values other than ±1 leave that axis centre/middle justified.

@@ -233,7 +233,6 @@ Public Class InteractiveGraphics
                 End If
                 .Layer = layer
                 .ColorIndex = upperColor
-                perpendVector = New Vector3d
                 ' The length of this vector is irrelevant. Only its direction, straight up the Z
                 ' axis, is used as the rotation axis.
                 perpendVector = basePt.GetVectorTo(New Point3d(basePt.X, basePt.Y, basePt.Z + 100))
@@ -273,7 +272,6 @@ Public Class InteractiveGraphics
                 End If
                 .Layer = layer
                 .ColorIndex = lowerColor
-                perpendVector = New Vector3d
                 perpendVector = basePt.GetVectorTo(New Point3d(basePt.X, basePt.Y, basePt.Z + 100))
                 .TransformBy(Matrix3d.Rotation(lowerBasePt.GetVectorTo(lowerPt).Angle, perpendVector, basePt))
                 'transform to UCS
