@@ -206,8 +206,8 @@ Public Class XYZDifferences
                     dOfY = GetDifference(pt1.Y, pt2.Y, units)
 
                     'Вертикальные отклонения
-                    Dim designZ As String
-                    designZ = GetDifference(pt1.Z, pt2.Z, units)
+                    Dim dOfZ As String
+                    dOfZ = GetDifference(pt1.Z, pt2.Z, units)
 
                     'Знаки вертикальных отклонений
                     Dim dOfXSign As SByte
@@ -251,7 +251,7 @@ Public Class XYZDifferences
                     'Отображение вертикальных отклонений
                     If DrawAndDragZDifference(pt1,
                                               zLayer,
-                                              designZ, dOfZSign, colordZ,
+                                              dOfZ, dOfZSign, colordZ,
                                               Scale, errMsg) = False Then
                         ed.WriteMessage(vbCrLf & errMsg)
                         Exit Do
@@ -396,8 +396,8 @@ Public Class XYZDifferences
                     End If
 
                     'Вертикальные отклонения
-                    Dim designZ As String
-                    designZ = GetDifference(pt1.Z, pt2.Z, units)
+                    Dim dOfZ As String
+                    dOfZ = GetDifference(pt1.Z, pt2.Z, units)
 
                     'Знаки вертикальных отклонений
                     Dim dOfZSign As String
@@ -413,7 +413,7 @@ Public Class XYZDifferences
 
                     'Динамическое перемещение отклонений по высоте
                     If DrawAndDragZDifference(pt1, zLayer,
-                                              designZ, dOfZSign, colordZ,
+                                              dOfZ, dOfZSign, colordZ,
                                               Scale, errMsg) = False Then
                         ed.WriteMessage(vbCrLf & errMsg)
                         Exit Do
@@ -475,19 +475,19 @@ Public Class XYZDifferences
         toleranceBottom = My.Settings.BottomTolerance
 
         'Определяем габариты рабочего пространства
-        Dim top As Single = Convert.ToSingle(db.Extmax.X)
-        Dim left As Single = Convert.ToSingle(db.Extmin.X)
-        Dim right As Single = Convert.ToSingle(db.Extmax.Y)
-        Dim bottom As Single = Convert.ToSingle(db.Extmin.Y)
+        Dim xMax As Single = Convert.ToSingle(db.Extmax.X)
+        Dim xMin As Single = Convert.ToSingle(db.Extmin.X)
+        Dim yMax As Single = Convert.ToSingle(db.Extmax.Y)
+        Dim yMin As Single = Convert.ToSingle(db.Extmin.Y)
         'Устанавливаем фрагменты и уровни сортировки
         Dim fragment As Single = 1
         Dim level As Single = -1
 
         'Присряоваем начальные значения сообщению и выбранным точкам
         Dim warningMsg As String = vbNullString
-        Dim dbPointsIDs As ObjectId() = Nothing
-        Dim cogoPointsIDs As ObjectId() = Nothing
-        Dim ptAC As Point3d
+        Dim designPointsIDs As ObjectId() = Nothing
+        Dim surveyPointsIDs As ObjectId() = Nothing
+        Dim designPtAC As Point3d
         Dim surveyPtAC As Point3d
 
         'Устанавливаем ссылку на графическую область
@@ -529,7 +529,7 @@ Public Class XYZDifferences
                             Call UnlockFormControls()
                             Exit Sub
                         End If
-                        If GetPointsFromLayer(choice, dbPointsIDs, errMsg) = False Then
+                        If GetPointsFromLayer(choice, designPointsIDs, errMsg) = False Then
                             ed.WriteMessage(vbCrLf & errMsg)
                             Call UnlockFormControls()
                             Exit Sub
@@ -545,7 +545,7 @@ Public Class XYZDifferences
                             Call UnlockFormControls()
                             Exit Sub
                         End If
-                        If GetPointsFromLayer(choice, cogoPointsIDs, errMsg) = False Then
+                        If GetPointsFromLayer(choice, surveyPointsIDs, errMsg) = False Then
                             ed.WriteMessage(vbCrLf & errMsg)
                             Call UnlockFormControls()
                             Exit Sub
@@ -559,24 +559,22 @@ Public Class XYZDifferences
                         Dim octreePointsDB As Octree
                         ' The tree holds only the survey points and is sized by their count.
                         ' Design points are looked up in it one by one below.
-                        octreePointsDB = New Octree(top, left, right, bottom, fragment, level, cogoPointsIDs.Count)
-                        Call DBPointsToOctreeNodes(octreePointsDB, cogoPointsIDs)
+                        octreePointsDB = New Octree(xMax, xMin, yMax, yMin, fragment, level, surveyPointsIDs.Count)
+                        Call DBPointsToOctreeNodes(octreePointsDB, surveyPointsIDs)
 
                         'Перебираем точки
                         Dim designPointID As ObjectId
-                        Dim nullID As ObjectId
-                        For Each designPointID In dbPointsIDs
+                        For Each designPointID In designPointsIDs
                             'Получаем координаты объекта текущей точки в параметрическом пространстве
-                            ptAC = GetDBPointCoordinatesByID(designPointID)
+                            designPtAC = GetDBPointCoordinatesByID(designPointID)
                             Dim surveyPointID As ObjectId
-                            surveyPointID = Nothing
                             'Присваиваем выходные значения октодерева найденным объектам
-                            surveyPointID = octreePointsDB.GetNode(ptAC.X, ptAC.Y, 0, radius)
+                            surveyPointID = octreePointsDB.GetNode(designPtAC.X, designPtAC.Y, 0, radius)
 
                             ' A default ObjectId means no survey point was found within the
                             ' radius. That design point gets no annotation, and the loop goes on
                             ' to the next one.
-                            If surveyPointID = nullID Then
+                            If surveyPointID = ObjectId.Null Then
                                 warningMsg = "Не для каждой проектной точки найдена фактическая пара в указанном радиусе поиска. "
                             Else
                                 'Получаем координаты найденной точки в октодереве
@@ -584,18 +582,18 @@ Public Class XYZDifferences
 
                                 'Расстановка обозначений отклонений
                                 Dim dOfX As String
-                                dOfX = GetDifference(ptAC.X, surveyPtAC.X, units)
+                                dOfX = GetDifference(designPtAC.X, surveyPtAC.X, units)
                                 Dim dOfY As String
-                                dOfY = GetDifference(ptAC.Y, surveyPtAC.Y, units)
-                                Dim designZ As String
-                                designZ = GetDifference(ptAC.Z, surveyPtAC.Z, units)
+                                dOfY = GetDifference(designPtAC.Y, surveyPtAC.Y, units)
+                                Dim dOfZ As String
+                                dOfZ = GetDifference(designPtAC.Z, surveyPtAC.Z, units)
                                 'Знаки отклонений
                                 Dim dOfXSign As SByte
-                                dOfXSign = GetSignOfPlaneDifference(ptAC.X, surveyPtAC.X)
+                                dOfXSign = GetSignOfPlaneDifference(designPtAC.X, surveyPtAC.X)
                                 Dim dOfYSign As SByte
-                                dOfYSign = GetSignOfPlaneDifference(ptAC.Y, surveyPtAC.Y)
+                                dOfYSign = GetSignOfPlaneDifference(designPtAC.Y, surveyPtAC.Y)
                                 Dim dOfZSign As String
-                                dOfZSign = GetSignOfZDifference(ptAC.Z, surveyPtAC.Z, units)
+                                dOfZSign = GetSignOfZDifference(designPtAC.Z, surveyPtAC.Z, units)
                                 'Цвета плановых отклонений
                                 Dim colordX As Integer
                                 Dim colordY As Integer
@@ -603,27 +601,27 @@ Public Class XYZDifferences
                                     colordX = CInt(Byte.MaxValue * 0.0275)
                                     colordY = CInt(Byte.MaxValue * 0.0275)
                                 Else
-                                    colordX = GetColorOfPlaneDifference(ptAC.X, surveyPtAC.X, units, tolerancePlane)
-                                    colordY = GetColorOfPlaneDifference(ptAC.Y, surveyPtAC.Y, units, tolerancePlane)
+                                    colordX = GetColorOfPlaneDifference(designPtAC.X, surveyPtAC.X, units, tolerancePlane)
+                                    colordY = GetColorOfPlaneDifference(designPtAC.Y, surveyPtAC.Y, units, tolerancePlane)
                                 End If
                                 'Опция цветового оформления вертикальных отклонений
                                 Dim colordZ As Integer
                                 If toleranceOnTop = False AndAlso toleranceOnBottom = False Then
                                     colordZ = CInt(Byte.MaxValue * 0.0275)
                                 Else
-                                    colordZ = GetColorOfZDifference(ptAC.Z, surveyPtAC.Z, units, toleranceOnTop, toleranceTop, toleranceOnBottom, toleranceBottom)
+                                    colordZ = GetColorOfZDifference(designPtAC.Z, surveyPtAC.Z, units, toleranceOnTop, toleranceTop, toleranceOnBottom, toleranceBottom)
                                 End If
 
                                 'Отрисовка проектных и фактических точек
-                                Call DrawPlaneDifferences(ptAC, xyLayer,
+                                Call DrawPlaneDifferences(designPtAC, xyLayer,
                                                           dOfX, dOfXSign, colordX,
                                                           dOfY, dOfYSign, colordY,
                                                           Offset, Scale)
 
                                 'Отрисовка фактических точек и вертикальных отклонений
-                                Call DrawZDifference(ptAC, zLayer,
+                                Call DrawZDifference(designPtAC, zLayer,
                                                      dOfXSign, dOfYSign,
-                                                     designZ, dOfZSign, colordZ,
+                                                     dOfZ, dOfZSign, colordZ,
                                                      Offset, Scale)
                             End If
                         Next
@@ -646,7 +644,7 @@ Public Class XYZDifferences
                             Call UnlockFormControls()
                             Exit Sub
                         End If
-                        If GetPointsFromGroup(choice, dbPointsIDs, errMsg) = False Then
+                        If GetPointsFromGroup(choice, designPointsIDs, errMsg) = False Then
                             ed.WriteMessage(vbCrLf & errMsg)
                             Call UnlockFormControls()
                             Exit Sub
@@ -660,7 +658,7 @@ Public Class XYZDifferences
                             Call UnlockFormControls()
                             Exit Sub
                         End If
-                        If GetPointsFromGroup(choice, cogoPointsIDs, errMsg) = False Then
+                        If GetPointsFromGroup(choice, surveyPointsIDs, errMsg) = False Then
                             ed.WriteMessage(vbCrLf & errMsg)
                             Call UnlockFormControls()
                             Exit Sub
@@ -672,21 +670,19 @@ Public Class XYZDifferences
 
                         'Присваиваем значения октодереву
                         Dim octreePointsCOGO As Octree
-                        octreePointsCOGO = New Octree(top, left, right, bottom, fragment, level, cogoPointsIDs.Count)
-                        Call COGOPointsToOctreeNodes(octreePointsCOGO, cogoPointsIDs)
+                        octreePointsCOGO = New Octree(xMax, xMin, yMax, yMin, fragment, level, surveyPointsIDs.Count)
+                        Call COGOPointsToOctreeNodes(octreePointsCOGO, surveyPointsIDs)
 
                         'Перебираем точки
                         Dim designPointID As ObjectId
-                        Dim nullID As ObjectId
-                        For Each designPointID In dbPointsIDs
+                        For Each designPointID In designPointsIDs
                             'Получаем координаты объекта текущей точки в параметрическом пространстве
-                            ptAC = GetCOGOPointCoordinatesByID(designPointID)
+                            designPtAC = GetCOGOPointCoordinatesByID(designPointID)
                             Dim surveyPointID As ObjectId
-                            surveyPointID = Nothing
                             'Присваиваем выходные значения октодерева найденным объектам
-                            surveyPointID = octreePointsCOGO.GetNode(ptAC.X, ptAC.Y, 0, radius)
+                            surveyPointID = octreePointsCOGO.GetNode(designPtAC.X, designPtAC.Y, 0, radius)
 
-                            If surveyPointID = nullID Then
+                            If surveyPointID = ObjectId.Null Then
                                 warningMsg = "Не для каждой проектной точки найдена фактическая пара в указанном радиусе поиска. "
                             Else
                                 'Присваиваем координаты найденной точки в SCS
@@ -694,18 +690,18 @@ Public Class XYZDifferences
 
                                 'Расстановка обозначений отклонений
                                 Dim dOfX As String
-                                dOfX = GetDifference(ptAC.X, surveyPtAC.X, units)
+                                dOfX = GetDifference(designPtAC.X, surveyPtAC.X, units)
                                 Dim dOfY As String
-                                dOfY = GetDifference(ptAC.Y, surveyPtAC.Y, units)
-                                Dim designZ As String
-                                designZ = GetDifference(ptAC.Z, surveyPtAC.Z, units)
+                                dOfY = GetDifference(designPtAC.Y, surveyPtAC.Y, units)
+                                Dim dOfZ As String
+                                dOfZ = GetDifference(designPtAC.Z, surveyPtAC.Z, units)
 
                                 Dim dOfXSign As SByte
-                                dOfXSign = GetSignOfPlaneDifference(ptAC.X, surveyPtAC.X)
+                                dOfXSign = GetSignOfPlaneDifference(designPtAC.X, surveyPtAC.X)
                                 Dim dOfYSign As SByte
-                                dOfYSign = GetSignOfPlaneDifference(ptAC.Y, surveyPtAC.Y)
+                                dOfYSign = GetSignOfPlaneDifference(designPtAC.Y, surveyPtAC.Y)
                                 Dim dOfZSign As String
-                                dOfZSign = GetSignOfZDifference(ptAC.Z, surveyPtAC.Z, units)
+                                dOfZSign = GetSignOfZDifference(designPtAC.Z, surveyPtAC.Z, units)
 
                                 'Опция цветового оформления плановых отклонений
                                 Dim colordX As Integer
@@ -714,8 +710,8 @@ Public Class XYZDifferences
                                     colordX = CInt(Byte.MaxValue * 0.0275)
                                     colordY = CInt(Byte.MaxValue * 0.0275)
                                 Else
-                                    colordX = GetColorOfPlaneDifference(ptAC.X, surveyPtAC.X, units, tolerancePlane)
-                                    colordY = GetColorOfPlaneDifference(ptAC.Y, surveyPtAC.Y, units, tolerancePlane)
+                                    colordX = GetColorOfPlaneDifference(designPtAC.X, surveyPtAC.X, units, tolerancePlane)
+                                    colordY = GetColorOfPlaneDifference(designPtAC.Y, surveyPtAC.Y, units, tolerancePlane)
                                 End If
 
                                 'Опция цветового оформления верхней и нижней отметки
@@ -723,19 +719,19 @@ Public Class XYZDifferences
                                 If toleranceOnTop = False AndAlso toleranceOnBottom = False Then
                                     colordZ = CInt(Byte.MaxValue * 0.0275)
                                 Else
-                                    colordZ = GetColorOfZDifference(ptAC.Z, surveyPtAC.Z, units, toleranceOnTop, toleranceTop, toleranceOnBottom, toleranceBottom)
+                                    colordZ = GetColorOfZDifference(designPtAC.Z, surveyPtAC.Z, units, toleranceOnTop, toleranceTop, toleranceOnBottom, toleranceBottom)
                                 End If
 
                                 'Отрисовка проектных и фактических точек
-                                Call DrawPlaneDifferences(ptAC, xyLayer,
+                                Call DrawPlaneDifferences(designPtAC, xyLayer,
                                                           dOfX, dOfXSign, colordX,
                                                           dOfY, dOfYSign, colordY,
                                                           Offset, Scale)
 
                                 'Отрисовка фактических точек и вертикальных отклонений
-                                Call DrawZDifference(ptAC, zLayer,
+                                Call DrawZDifference(designPtAC, zLayer,
                                                      dOfXSign, dOfYSign,
-                                                     designZ, dOfZSign, colordZ,
+                                                     dOfZ, dOfZSign, colordZ,
                                                      Offset, Scale)
                             End If
                         Next
@@ -789,19 +785,19 @@ Public Class XYZDifferences
         tolerancePlane = My.Settings.PlaneTolerance
 
         'Определяем габариты рабочего пространства
-        Dim top As Single = Convert.ToSingle(db.Extmax.X)
-        Dim left As Single = Convert.ToSingle(db.Extmin.X)
-        Dim right As Single = Convert.ToSingle(db.Extmax.Y)
-        Dim bottom As Single = Convert.ToSingle(db.Extmin.Y)
+        Dim xMax As Single = Convert.ToSingle(db.Extmax.X)
+        Dim xMin As Single = Convert.ToSingle(db.Extmin.X)
+        Dim yMax As Single = Convert.ToSingle(db.Extmax.Y)
+        Dim yMin As Single = Convert.ToSingle(db.Extmin.Y)
         'Устанавливаем фрагменты и уровни сортировки
         Dim fragment As Single = 1
         Dim level As Single = -1
 
         'Присряоваем начальные значения сообщению и выбранным точкам
         Dim warningMsg As String = vbNullString
-        Dim dbPointsIDs As ObjectId() = Nothing
-        Dim cogoPointsIDs As ObjectId() = Nothing
-        Dim ptAC As Point3d
+        Dim designPointsIDs As ObjectId() = Nothing
+        Dim surveyPointsIDs As ObjectId() = Nothing
+        Dim designPtAC As Point3d
         Dim surveyPtAC As Point3d
 
         'Устанавливаем ссылку на графическую область
@@ -841,7 +837,7 @@ Public Class XYZDifferences
                             Call UnlockFormControls()
                             Exit Sub
                         End If
-                        If GetPointsFromLayer(choice, dbPointsIDs, errMsg) = False Then
+                        If GetPointsFromLayer(choice, designPointsIDs, errMsg) = False Then
                             ed.WriteMessage(vbCrLf & errMsg)
                             Call UnlockFormControls()
                             Exit Sub
@@ -855,7 +851,7 @@ Public Class XYZDifferences
                             Call UnlockFormControls()
                             Exit Sub
                         End If
-                        If GetPointsFromLayer(choice, cogoPointsIDs, errMsg) = False Then
+                        If GetPointsFromLayer(choice, surveyPointsIDs, errMsg) = False Then
                             ed.WriteMessage(vbCrLf & errMsg)
                             Call UnlockFormControls()
                             Exit Sub
@@ -866,21 +862,19 @@ Public Class XYZDifferences
 
                         'Присваиваем значения октодереву
                         Dim octreePointsDB As Octree
-                        octreePointsDB = New Octree(top, left, right, bottom, fragment, level, cogoPointsIDs.Count)
-                        Call DBPointsToOctreeNodes(octreePointsDB, cogoPointsIDs)
+                        octreePointsDB = New Octree(xMax, xMin, yMax, yMin, fragment, level, surveyPointsIDs.Count)
+                        Call DBPointsToOctreeNodes(octreePointsDB, surveyPointsIDs)
 
                         'Перебираем точки
                         Dim designPointID As ObjectId
-                        Dim nullID As ObjectId
-                        For Each designPointID In dbPointsIDs
+                        For Each designPointID In designPointsIDs
                             'Получаем координаты объекта текущей точки в параметрическом пространстве
-                            ptAC = GetDBPointCoordinatesByID(designPointID)
+                            designPtAC = GetDBPointCoordinatesByID(designPointID)
                             Dim surveyPointID As ObjectId
-                            surveyPointID = Nothing
                             'Присваиваем выходные значения октодерева найденным объектам
-                            surveyPointID = octreePointsDB.GetNode(ptAC.X, ptAC.Y, 0, radius)
+                            surveyPointID = octreePointsDB.GetNode(designPtAC.X, designPtAC.Y, 0, radius)
 
-                            If surveyPointID = nullID Then
+                            If surveyPointID = ObjectId.Null Then
                                 warningMsg = "Не для каждой проектной точки найдена фактическая пара в указанном радиусе поиска. "
                             Else
                                 'Получаем координаты найденной точки в октодереве
@@ -888,14 +882,14 @@ Public Class XYZDifferences
 
                                 'Расстановка обозначений отклонений
                                 Dim dOfX As String
-                                dOfX = GetDifference(ptAC.X, surveyPtAC.X, units)
+                                dOfX = GetDifference(designPtAC.X, surveyPtAC.X, units)
                                 Dim dOfY As String
-                                dOfY = GetDifference(ptAC.Y, surveyPtAC.Y, units)
+                                dOfY = GetDifference(designPtAC.Y, surveyPtAC.Y, units)
                                 'Знаки отклонений
                                 Dim dOfXSign As SByte
-                                dOfXSign = GetSignOfPlaneDifference(ptAC.X, surveyPtAC.X)
+                                dOfXSign = GetSignOfPlaneDifference(designPtAC.X, surveyPtAC.X)
                                 Dim dOfYSign As SByte
-                                dOfYSign = GetSignOfPlaneDifference(ptAC.Y, surveyPtAC.Y)
+                                dOfYSign = GetSignOfPlaneDifference(designPtAC.Y, surveyPtAC.Y)
                                 'Цвета плановых отклонений
                                 Dim colordX As Integer
                                 Dim colordY As Integer
@@ -903,12 +897,12 @@ Public Class XYZDifferences
                                     colordX = CInt(Byte.MaxValue * 0.0275)
                                     colordY = CInt(Byte.MaxValue * 0.0275)
                                 Else
-                                    colordX = GetColorOfPlaneDifference(ptAC.X, surveyPtAC.X, units, tolerancePlane)
-                                    colordY = GetColorOfPlaneDifference(ptAC.Y, surveyPtAC.Y, units, tolerancePlane)
+                                    colordX = GetColorOfPlaneDifference(designPtAC.X, surveyPtAC.X, units, tolerancePlane)
+                                    colordY = GetColorOfPlaneDifference(designPtAC.Y, surveyPtAC.Y, units, tolerancePlane)
                                 End If
 
                                 'Отрисовка проектных и фактических точек
-                                Call DrawPlaneDifferences(ptAC, xyLayer,
+                                Call DrawPlaneDifferences(designPtAC, xyLayer,
                                                           dOfX, dOfXSign, colordX,
                                                           dOfY, dOfYSign, colordY,
                                                           Offset, Scale)
@@ -933,7 +927,7 @@ Public Class XYZDifferences
                             Call UnlockFormControls()
                             Exit Sub
                         End If
-                        If GetPointsFromGroup(choice, dbPointsIDs, errMsg) = False Then
+                        If GetPointsFromGroup(choice, designPointsIDs, errMsg) = False Then
                             ed.WriteMessage(vbCrLf & errMsg)
                             Call UnlockFormControls()
                             Exit Sub
@@ -947,7 +941,7 @@ Public Class XYZDifferences
                             Call UnlockFormControls()
                             Exit Sub
                         End If
-                        If GetPointsFromGroup(choice, cogoPointsIDs, errMsg) = False Then
+                        If GetPointsFromGroup(choice, surveyPointsIDs, errMsg) = False Then
                             ed.WriteMessage(vbCrLf & errMsg)
                             Call UnlockFormControls()
                             Exit Sub
@@ -958,21 +952,19 @@ Public Class XYZDifferences
 
                         'Присваиваем значения октодереву
                         Dim octreePointsCOGO As Octree
-                        octreePointsCOGO = New Octree(top, left, right, bottom, fragment, level, cogoPointsIDs.Count)
-                        Call COGOPointsToOctreeNodes(octreePointsCOGO, cogoPointsIDs)
+                        octreePointsCOGO = New Octree(xMax, xMin, yMax, yMin, fragment, level, surveyPointsIDs.Count)
+                        Call COGOPointsToOctreeNodes(octreePointsCOGO, surveyPointsIDs)
 
                         'Перебираем точки
                         Dim designPointID As ObjectId
-                        Dim nullID As ObjectId
-                        For Each designPointID In dbPointsIDs
+                        For Each designPointID In designPointsIDs
                             'Получаем координаты объекта текущей точки в параметрическом пространстве
-                            ptAC = GetCOGOPointCoordinatesByID(designPointID)
+                            designPtAC = GetCOGOPointCoordinatesByID(designPointID)
                             Dim surveyPointID As ObjectId
-                            surveyPointID = Nothing
                             'Присваиваем выходные значения октодерева найденным объектам
-                            surveyPointID = octreePointsCOGO.GetNode(ptAC.X, ptAC.Y, 0, radius)
+                            surveyPointID = octreePointsCOGO.GetNode(designPtAC.X, designPtAC.Y, 0, radius)
 
-                            If surveyPointID = nullID Then
+                            If surveyPointID = ObjectId.Null Then
                                 warningMsg = "Не для каждой проектной точки найдена фактическая пара в указанном радиусе поиска. "
                             Else
                                 'Присваиваем координаты найденной точки в SCS
@@ -980,14 +972,14 @@ Public Class XYZDifferences
 
                                 'Расстановка обозначений отклонений
                                 Dim dOfX As String
-                                dOfX = GetDifference(ptAC.X, surveyPtAC.X, units)
+                                dOfX = GetDifference(designPtAC.X, surveyPtAC.X, units)
                                 Dim dOfY As String
-                                dOfY = GetDifference(ptAC.Y, surveyPtAC.Y, units)
+                                dOfY = GetDifference(designPtAC.Y, surveyPtAC.Y, units)
 
                                 Dim dOfXSign As SByte
-                                dOfXSign = GetSignOfPlaneDifference(ptAC.X, surveyPtAC.X)
+                                dOfXSign = GetSignOfPlaneDifference(designPtAC.X, surveyPtAC.X)
                                 Dim dOfYSign As SByte
-                                dOfYSign = GetSignOfPlaneDifference(ptAC.Y, surveyPtAC.Y)
+                                dOfYSign = GetSignOfPlaneDifference(designPtAC.Y, surveyPtAC.Y)
 
                                 'Опция цветового оформления плановых отклонений
                                 Dim colordX As Integer
@@ -996,12 +988,12 @@ Public Class XYZDifferences
                                     colordX = CInt(Byte.MaxValue * 0.0275)
                                     colordY = CInt(Byte.MaxValue * 0.0275)
                                 Else
-                                    colordX = GetColorOfPlaneDifference(ptAC.X, surveyPtAC.X, units, tolerancePlane)
-                                    colordY = GetColorOfPlaneDifference(ptAC.Y, surveyPtAC.Y, units, tolerancePlane)
+                                    colordX = GetColorOfPlaneDifference(designPtAC.X, surveyPtAC.X, units, tolerancePlane)
+                                    colordY = GetColorOfPlaneDifference(designPtAC.Y, surveyPtAC.Y, units, tolerancePlane)
                                 End If
 
                                 'Отрисовка проектных и фактических точек
-                                Call DrawPlaneDifferences(ptAC, xyLayer,
+                                Call DrawPlaneDifferences(designPtAC, xyLayer,
                                                           dOfX, dOfXSign, colordX,
                                                           dOfY, dOfYSign, colordY,
                                                           Offset, Scale)
@@ -1063,19 +1055,19 @@ Public Class XYZDifferences
         Dim quarter As Integer = My.Settings.Quarter
 
         'Определяем габариты рабочего пространства
-        Dim top As Single = Convert.ToSingle(db.Extmax.X)
-        Dim left As Single = Convert.ToSingle(db.Extmin.X)
-        Dim right As Single = Convert.ToSingle(db.Extmax.Y)
-        Dim bottom As Single = Convert.ToSingle(db.Extmin.Y)
+        Dim xMax As Single = Convert.ToSingle(db.Extmax.X)
+        Dim xMin As Single = Convert.ToSingle(db.Extmin.X)
+        Dim yMax As Single = Convert.ToSingle(db.Extmax.Y)
+        Dim yMin As Single = Convert.ToSingle(db.Extmin.Y)
         'Устанавливаем фрагменты и уровни сортировки
         Dim fragment As Single = 1
         Dim level As Single = -1
 
         'Присряоваем начальные значения сообщению и выбранным точкам
         Dim warningMsg As String = vbNullString
-        Dim dbPointsIDs As ObjectId() = Nothing
-        Dim cogoPointsIDs As ObjectId() = Nothing
-        Dim ptAC As Point3d
+        Dim designPointsIDs As ObjectId() = Nothing
+        Dim surveyPointsIDs As ObjectId() = Nothing
+        Dim designPtAC As Point3d
         Dim surveyPtAC As Point3d
 
         'Устанавливаем ссылку на графическую область
@@ -1115,7 +1107,7 @@ Public Class XYZDifferences
                             Call UnlockFormControls()
                             Exit Sub
                         End If
-                        If GetPointsFromLayer(choice, dbPointsIDs, errMsg) = False Then
+                        If GetPointsFromLayer(choice, designPointsIDs, errMsg) = False Then
                             ed.WriteMessage(vbCrLf & errMsg)
                             Call UnlockFormControls()
                             Exit Sub
@@ -1129,7 +1121,7 @@ Public Class XYZDifferences
                             Call UnlockFormControls()
                             Exit Sub
                         End If
-                        If GetPointsFromLayer(choice, cogoPointsIDs, errMsg) = False Then
+                        If GetPointsFromLayer(choice, surveyPointsIDs, errMsg) = False Then
                             ed.WriteMessage(vbCrLf & errMsg)
                             Call UnlockFormControls()
                             Exit Sub
@@ -1140,44 +1132,42 @@ Public Class XYZDifferences
 
                         'Присваиваем значения октодереву
                         Dim octreePointsDB As Octree
-                        octreePointsDB = New Octree(top, left, right, bottom, fragment, level, cogoPointsIDs.Count)
-                        Call DBPointsToOctreeNodes(octreePointsDB, cogoPointsIDs)
+                        octreePointsDB = New Octree(xMax, xMin, yMax, yMin, fragment, level, surveyPointsIDs.Count)
+                        Call DBPointsToOctreeNodes(octreePointsDB, surveyPointsIDs)
 
                         'Перебираем точки
                         Dim designPointID As ObjectId
-                        Dim nullID As ObjectId
-                        For Each designPointID In dbPointsIDs
+                        For Each designPointID In designPointsIDs
                             'Получаем координаты объекта текущей точки в параметрическом пространстве
-                            ptAC = GetDBPointCoordinatesByID(designPointID)
+                            designPtAC = GetDBPointCoordinatesByID(designPointID)
                             Dim surveyPointID As ObjectId
-                            surveyPointID = Nothing
                             'Присваиваем выходные значения октодерева найденным объектам
-                            surveyPointID = octreePointsDB.GetNode(ptAC.X, ptAC.Y, 0, radius)
+                            surveyPointID = octreePointsDB.GetNode(designPtAC.X, designPtAC.Y, 0, radius)
 
-                            If surveyPointID = nullID Then
+                            If surveyPointID = ObjectId.Null Then
                                 warningMsg = "Не для каждой проектной точки найдена фактическая пара в указанном радиусе поиска. "
                             Else
                                 'Получаем координаты найденной точки в октодереве
                                 surveyPtAC = GetDBPointCoordinatesByID(surveyPointID)
 
                                 'Расстановка обозначений отклонений
-                                Dim designZ As String
-                                designZ = GetDifference(ptAC.Z, surveyPtAC.Z, units)
+                                Dim dOfZ As String
+                                dOfZ = GetDifference(designPtAC.Z, surveyPtAC.Z, units)
                                 'Знаки отклонений
                                 Dim dOfZSign As String
-                                dOfZSign = GetSignOfZDifference(ptAC.Z, surveyPtAC.Z, units)
+                                dOfZSign = GetSignOfZDifference(designPtAC.Z, surveyPtAC.Z, units)
                                 'Опция цветового оформления вертикальных отклонений
                                 Dim colordZ As Integer
                                 If toleranceOnTop = False AndAlso toleranceOnBottom = False Then
                                     colordZ = CInt(Byte.MaxValue * 0.0275)
                                 Else
-                                    colordZ = GetColorOfZDifference(ptAC.Z, surveyPtAC.Z, units, toleranceOnTop, toleranceTop, toleranceOnBottom, toleranceBottom)
+                                    colordZ = GetColorOfZDifference(designPtAC.Z, surveyPtAC.Z, units, toleranceOnTop, toleranceTop, toleranceOnBottom, toleranceBottom)
                                 End If
 
                                 'Отрисовка фактических точек и вертикальных отклонений
-                                Call DrawZDifference(ptAC, zLayer,
+                                Call DrawZDifference(designPtAC, zLayer,
                                                      quarter,
-                                                     designZ, dOfZSign, colordZ,
+                                                     dOfZ, dOfZSign, colordZ,
                                                      Offset, Scale)
                             End If
                         Next
@@ -1200,7 +1190,7 @@ Public Class XYZDifferences
                             Call UnlockFormControls()
                             Exit Sub
                         End If
-                        If GetPointsFromGroup(choice, dbPointsIDs, errMsg) = False Then
+                        If GetPointsFromGroup(choice, designPointsIDs, errMsg) = False Then
                             ed.WriteMessage(vbCrLf & errMsg)
                             Call UnlockFormControls()
                             Exit Sub
@@ -1214,7 +1204,7 @@ Public Class XYZDifferences
                             Call UnlockFormControls()
                             Exit Sub
                         End If
-                        If GetPointsFromGroup(choice, cogoPointsIDs, errMsg) = False Then
+                        If GetPointsFromGroup(choice, surveyPointsIDs, errMsg) = False Then
                             ed.WriteMessage(vbCrLf & errMsg)
                             Call UnlockFormControls()
                             Exit Sub
@@ -1225,45 +1215,43 @@ Public Class XYZDifferences
 
                         'Присваиваем значения октодереву
                         Dim octreePointsCOGO As Octree
-                        octreePointsCOGO = New Octree(top, left, right, bottom, fragment, level, cogoPointsIDs.Count)
-                        Call COGOPointsToOctreeNodes(octreePointsCOGO, cogoPointsIDs)
+                        octreePointsCOGO = New Octree(xMax, xMin, yMax, yMin, fragment, level, surveyPointsIDs.Count)
+                        Call COGOPointsToOctreeNodes(octreePointsCOGO, surveyPointsIDs)
 
                         'Перебираем точки
                         Dim designPointID As ObjectId
-                        Dim nullID As ObjectId
-                        For Each designPointID In dbPointsIDs
+                        For Each designPointID In designPointsIDs
                             'Получаем координаты объекта текущей точки в параметрическом пространстве
-                            ptAC = GetCOGOPointCoordinatesByID(designPointID)
+                            designPtAC = GetCOGOPointCoordinatesByID(designPointID)
                             Dim surveyPointID As ObjectId
-                            surveyPointID = Nothing
                             'Присваиваем выходные значения октодерева найденным объектам
-                            surveyPointID = octreePointsCOGO.GetNode(ptAC.X, ptAC.Y, 0, radius)
+                            surveyPointID = octreePointsCOGO.GetNode(designPtAC.X, designPtAC.Y, 0, radius)
 
-                            If surveyPointID = nullID Then
+                            If surveyPointID = ObjectId.Null Then
                                 warningMsg = "Не для каждой проектной точки найдена фактическая пара в указанном радиусе поиска. "
                             Else
                                 'Присваиваем координаты найденной точки в SCS
                                 surveyPtAC = GetCOGOPointCoordinatesByID(surveyPointID)
 
                                 'Расстановка обозначений отклонений
-                                Dim designZ As String
-                                designZ = GetDifference(ptAC.Z, surveyPtAC.Z, units)
+                                Dim dOfZ As String
+                                dOfZ = GetDifference(designPtAC.Z, surveyPtAC.Z, units)
 
                                 Dim dOfZSign As String
-                                dOfZSign = GetSignOfZDifference(ptAC.Z, surveyPtAC.Z, units)
+                                dOfZSign = GetSignOfZDifference(designPtAC.Z, surveyPtAC.Z, units)
 
                                 'Опция цветового оформления верхней и нижней отметки
                                 Dim colordZ As Integer
                                 If toleranceOnTop = False AndAlso toleranceOnBottom = False Then
                                     colordZ = CInt(Byte.MaxValue * 0.0275)
                                 Else
-                                    colordZ = GetColorOfZDifference(ptAC.Z, surveyPtAC.Z, units, toleranceOnTop, toleranceTop, toleranceOnBottom, toleranceBottom)
+                                    colordZ = GetColorOfZDifference(designPtAC.Z, surveyPtAC.Z, units, toleranceOnTop, toleranceTop, toleranceOnBottom, toleranceBottom)
                                 End If
 
                                 'Отрисовка фактических точек и вертикальных отклонений
-                                Call DrawZDifference(ptAC, zLayer,
+                                Call DrawZDifference(designPtAC, zLayer,
                                                      quarter,
-                                                     designZ, dOfZSign, colordZ,
+                                                     dOfZ, dOfZSign, colordZ,
                                                      Offset, Scale)
                             End If
                         Next
@@ -1335,7 +1323,7 @@ Public Class XYZDifferences
         Call Utils.SetFocusToDwgView()
 
         Try
-            Using ThisDrawing As DocumentLock = doc.LockDocument()
+            Using locker As DocumentLock = doc.LockDocument()
                 'Проверяем наличие и заморозку слоя в текущем пространстве
                 Call LayerControl(xyLayer)
                 Call LayerControl(zLayer)
@@ -1355,12 +1343,12 @@ Public Class XYZDifferences
 
                 Do
                     'Устанавливаем значение отклонения и динамически перемещаем отклонение по высоте
-                    Dim holdCount As Boolean = False
-                    ' A False return with holdCount True means the user asked for a new baseline
+                    Dim requireNewLine As Boolean = False
+                    ' A False return with requireNewLine True means the user asked for a new baseline
                     ' and a new drawing side; the loop then goes on with them. A False return
                     ' without it ends the loop.
-                    If GetFirstPointOfPerpendicular(surveyPt, holdCount, errMsg) = False Then
-                        If holdCount = False Then
+                    If GetFirstPointOfPerpendicular(surveyPt, requireNewLine, errMsg) = False Then
+                        If requireNewLine = False Then
                             ed.WriteMessage(vbCrLf & errMsg)
                             Exit Do
                         Else
@@ -1401,11 +1389,11 @@ Public Class XYZDifferences
                         End If
 
                         'Вертикальные отклонения
-                        Dim designZ As String
+                        Dim dOfZ As String
                         ' The design elevation is the Z of the first baseline point. The second
                         ' point's Z is not used, so the baseline is treated as level. This is read
                         ' after the substitution above, whose point keeps the survey point's Z.
-                        designZ = GetDifference(baseLineAPt.Z, surveyPt.Z, units)
+                        dOfZ = GetDifference(baseLineAPt.Z, surveyPt.Z, units)
                         'Знаки вертикальных отклонений
                         Dim dOfZSign As String
                         dOfZSign = GetSignOfZDifference(baseLineAPt.Z, surveyPt.Z, units)
@@ -1424,7 +1412,7 @@ Public Class XYZDifferences
 
                         'Динамическое перемещение отклонений по высоте
                         If DrawAndDragZDifference(perpPt, zLayer,
-                                                  designZ, dOfZSign, colordZ,
+                                                  dOfZ, dOfZSign, colordZ,
                                                   desDimRotation,
                                                   Scale, errMsg) = False Then
                             ed.WriteMessage(vbCrLf & errMsg)
@@ -1479,7 +1467,7 @@ Public Class XYZDifferences
         Call Utils.SetFocusToDwgView()
 
         Try
-            Using ThisDrawing As DocumentLock = doc.LockDocument()
+            Using locker As DocumentLock = doc.LockDocument()
                 'Проверяем наличие и заморозку слоя в текущем пространстве
                 Call LayerControl(xyLayer)
 
@@ -1498,9 +1486,9 @@ Public Class XYZDifferences
 
                 Do
                     'Устанавливаем значение отклонения
-                    Dim holdCount As Boolean = False
-                    If GetFirstPointOfPerpendicular(surveyPt, holdCount, errMsg) = False Then
-                        If holdCount = False Then
+                    Dim requireNewLine As Boolean = False
+                    If GetFirstPointOfPerpendicular(surveyPt, requireNewLine, errMsg) = False Then
+                        If requireNewLine = False Then
                             ed.WriteMessage(vbCrLf & errMsg)
                             Exit Do
                         Else
@@ -1668,10 +1656,10 @@ Public Class XYZDifferences
                                                              Offset, Scale, 0.0#)
 
                             'Расчет проектного значения и фактического отклонения по высоте
-                            Dim designZ As String
+                            Dim dOfZ As String
                             ' The height is taken after a point lying on the baseline has been
                             ' replaced; the substitute point keeps the survey point's Z.
-                            designZ = GetDifference(baseLineAPt.Z, surveyPt.Z, units)
+                            dOfZ = GetDifference(baseLineAPt.Z, surveyPt.Z, units)
                             'Знаки вертикальных отклонений
                             Dim dOfZSign As String
                             dOfZSign = GetSignOfZDifference(baseLineAPt.Z, surveyPt.Z, units)
@@ -1683,7 +1671,7 @@ Public Class XYZDifferences
                             'Отображение вертикальных отклонений
                             Call DrawPerpendicularZDifference(baseLineAPt, baseLineBPt, surveyPt, perpPt,
                                                               zLayer,
-                                                              desSymbolSide, designZ, dOfZSign, colordZ,
+                                                              desSymbolSide, dOfZ, dOfZSign, colordZ,
                                                               Offset, Scale)
                         Next
 
@@ -1741,8 +1729,8 @@ Public Class XYZDifferences
                                                              Offset, Scale, 0.0#)
 
                             'Расчет проектного значения и фактического отклонения по высоте
-                            Dim designZ As String
-                            designZ = GetDifference(baseLineAPt.Z, surveyPt.Z, units)
+                            Dim dOfZ As String
+                            dOfZ = GetDifference(baseLineAPt.Z, surveyPt.Z, units)
 
                             'Знаки вертикальных отклонений
                             Dim dOfZSign As String
@@ -1755,7 +1743,7 @@ Public Class XYZDifferences
                             'Отображение вертикальных отклонений
                             Call DrawPerpendicularZDifference(baseLineAPt, baseLineBPt, surveyPt, perpPt,
                                                               zLayer,
-                                                              desSymbolSide, designZ, dOfZSign, colordZ,
+                                                              desSymbolSide, dOfZ, dOfZSign, colordZ,
                                                               Offset, Scale)
                         Next
 
@@ -2001,9 +1989,9 @@ Public Class XYZDifferences
                 'Начинаем цикл по измерению точек сверху и снизу
                 Do
                     'Устанавливаем значения отклонений
-                    Dim holdCount As Boolean = False
-                    If GetUpperAndLowerSurveyPoints(surveyTpPt, surveyBtPt, holdCount, errMsg) = False Then
-                        If holdCount = False Then
+                    Dim requireNewEdge As Boolean = False
+                    If GetUpperAndLowerSurveyPoints(surveyTpPt, surveyBtPt, requireNewEdge, errMsg) = False Then
+                        If requireNewEdge = False Then
                             ed.WriteMessage(vbCrLf & errMsg)
                             Exit Do
                         Else
@@ -2110,7 +2098,7 @@ Public Class XYZDifferences
         Call Utils.SetFocusToDwgView()
 
         Try
-            Using ThisDrawing As DocumentLock = doc.LockDocument()
+            Using locker As DocumentLock = doc.LockDocument()
                 'Проверяем наличие блока в чертеже
                 If BlockControl(fileName, blockName, errMsg) = False Then
                     ed.WriteMessage(vbCrLf & errMsg)
@@ -2127,7 +2115,7 @@ Public Class XYZDifferences
 
                 Do
                     'Сбрасываем переменные и сохраняем значение масштаба
-                    Dim mustSkipping As Boolean = False
+                    Dim requireNewAxis As Boolean = False
                     ' params is reset at the start of every pass so that the height, rack use and
                     ' side of the previous block do not carry over into the next one.
                     params.State = InternalStructures.BlockParameters.BlockState.Init
@@ -2140,12 +2128,12 @@ Public Class XYZDifferences
                     params.UseRack = InternalStructures.BlockParameters.Rack.NotUse
                     params.VerticalPosition = InternalStructures.BlockParameters.Position.Top
 
-                    ' A False return with mustSkipping True means the user asked for a new
+                    ' A False return with requireNewAxis True means the user asked for a new
                     ' baseline instead of points. The loop then redefines the baseline and
                     ' continues. A False return without it ends the loop, and the dimension style
                     ' step after the loop still runs.
-                    If GetLinearDimensionPoints(desDimPt, surDimPt, mustSkipping, errMsg) = False Then
-                        If mustSkipping = False Then
+                    If GetLinearDimensionPoints(desDimPt, surDimPt, requireNewAxis, errMsg) = False Then
+                        If requireNewAxis = False Then
                             ed.WriteMessage(vbCrLf & errMsg)
                             Exit Do
                         Else
@@ -2209,9 +2197,8 @@ Public Class XYZDifferences
                         Using Tr As Transaction = db.TransactionManager.StartTransaction
                             Dim bTable As BlockTable = Tr.GetObject(db.BlockTableId, OpenMode.ForRead)
                             Dim bTableRecord As BlockTableRecord = Tr.GetObject(bTable(BlockTableRecord.ModelSpace), OpenMode.ForWrite)
-                            ' This name must match blockName above, which BlockControl has just
-                            ' checked. A lookup of a missing name here would throw.
-                            Dim bTableRecordId As ObjectId = bTable("XYZDifferences - Линейное отклонение")
+                            ' BlockControl has just checked blockName, so this lookup finds it.
+                            Dim bTableRecordId As ObjectId = bTable(blockName)
 
                             Using blockRef As New BlockReference(desDimBasePt, bTableRecordId)
                                 'Set the orientation of the block
@@ -2257,7 +2244,6 @@ Public Class XYZDifferences
                                 Dim temp As Entity
                                 Dim designAttWidth As Double = 0.0#
                                 Dim aRef As AttributeReference
-                                Dim aId As ObjectId
                                 For Each id In bDef
                                     temp = Tr.GetObject(id, OpenMode.ForRead)
                                     If TypeOf (temp) Is AttributeDefinition Then
@@ -2276,16 +2262,15 @@ Public Class XYZDifferences
                                         ' position.
                                         aRef.SetAttributeFromBlock(aDef, blockRef.BlockTransform)
 
-                                        aId = blockRef.AttributeCollection.AppendAttribute(aRef)
+                                        blockRef.AttributeCollection.AppendAttribute(aRef)
 
                                         Select Case aRef.Tag
                                             Case "DESIGN"
                                                 'Append the design attribute
-                                                Dim designStr As String = desDimStr
                                                 ' The design text keeps the colour from the
                                                 ' attribute definition; only the survey text below
                                                 ' is coloured by tolerance.
-                                                aRef.TextString = designStr
+                                                aRef.TextString = desDimStr
                                                 aRef.AdjustAlignment(db)
                                                 Tr.AddNewlyCreatedDBObject(aRef, True)
 
@@ -2381,7 +2366,7 @@ Public Class XYZDifferences
                                 ' The new block is made the implied selection so that
                                 ' SelectImplied returns a selection set that ed.Drag can move.
                                 ed.SetImpliedSelection(blockReferenceIds)
-                                Dim selection_implied As SelectionSet = ed.SelectImplied().Value
+                                Dim impliedSelection As SelectionSet = ed.SelectImplied().Value
 
                                 'Drag the selected block
                                 Dim blockRefCol As New List(Of Entity)
@@ -2393,7 +2378,7 @@ Public Class XYZDifferences
                                 Next
                                 ' AllowNone is False, so pressing Enter does not end the drag;
                                 ' only a point or a cancel does.
-                                Dim drgOpts As New PromptDragOptions(selection_implied, vbCrLf & "Укажите положение размерной линии: ", AddressOf BlockDragCallback)
+                                Dim drgOpts As New PromptDragOptions(impliedSelection, vbCrLf & "Укажите положение размерной линии: ", AddressOf BlockDragCallback)
                                 With drgOpts
                                     .AllowNone = False
                                 End With
@@ -2520,7 +2505,6 @@ Public Class XYZDifferences
                     Dim dimStyleTR As DimStyleTableRecord
                     dimStyleId = dimStyleTable.Item(dimStyleName)
                     Dim newDimStyleId As ObjectId = Nothing
-                    Dim tmpDimStyleId As ObjectId
                     dimStyleTR = trans.GetObject(dimStyleId, OpenMode.ForRead)
                     Dim newDimStyleTR As DimStyleTableRecord = Nothing
                     'If the style doesn't exist, we create it
@@ -2544,7 +2528,7 @@ Public Class XYZDifferences
                             ' decimals are shown.
                             .Dimlfac = dimUnits
                         End With
-                        tmpDimStyleId = dimStyleTable.Add(newDimStyleTR)
+                        dimStyleTable.Add(newDimStyleTR)
                         trans.AddNewlyCreatedDBObject(newDimStyleTR, True)
                         ' The style is made current both as the Dimstyle reference and through
                         ' SetDimstyleData, so that new dimensions use its values straight away.
@@ -2613,7 +2597,7 @@ Public Class XYZDifferences
         choice = "#PICK_POINTS_IN_DRAWING"
 
         Try
-            Using ThisDrawing As DocumentLock = doc.LockDocument()
+            Using locker As DocumentLock = doc.LockDocument()
                 'Ведем измерения в соотвествии с обстановкой
                 Dim pt1 As Point3d
                 Select Case Initialization.environment
@@ -2688,10 +2672,10 @@ Public Class XYZDifferences
                             End Using
 
                             'Вертикальные отклонения
-                            Dim designZt As String
+                            Dim dOfZ As String
                             ' Every point is compared with the single elevation entered once
                             ' before the loop.
-                            designZt = GetDifference(designZ, pt1.Z, units)
+                            dOfZ = GetDifference(designZ, pt1.Z, units)
                             Dim dOfZSign As String
                             dOfZSign = GetSignOfZDifference(designZ, pt1.Z, units)
                             Dim colordZ As Integer
@@ -2699,7 +2683,7 @@ Public Class XYZDifferences
 
                             'Отображение вертикальных отклонений
                             Call DrawZDifference(pt1, zLayer,
-                                                 designZt, dOfZSign, colordZ,
+                                                 dOfZ, dOfZSign, colordZ,
                                                  Scale)
                         Next
 
@@ -2764,8 +2748,8 @@ Public Class XYZDifferences
                             pt1 = GetCOGOPointCoordinatesByID(id)
 
                             'Отклонение по высоте
-                            Dim designZt As String
-                            designZt = GetDifference(designZ, pt1.Z, units)
+                            Dim dOfZ As String
+                            dOfZ = GetDifference(designZ, pt1.Z, units)
                             Dim dOfZSign As String
                             dOfZSign = GetSignOfZDifference(designZ, pt1.Z, units)
                             Dim colordZ As Integer
@@ -2773,7 +2757,7 @@ Public Class XYZDifferences
 
                             'Отображение вертикальных отклонений
                             Call DrawZDifference(pt1, zLayer,
-                                                 designZt, dOfZSign, colordZ,
+                                                 dOfZ, dOfZSign, colordZ,
                                                  Scale)
                         Next
 
@@ -2852,7 +2836,7 @@ Public Class XYZDifferences
         choice = Nothing
 
         Try
-            Using ThisDrawing As DocumentLock = doc.LockDocument()
+            Using locker As DocumentLock = doc.LockDocument()
                 'Передаем содержимое в коллекцию название поверхностей
                 If SurfaceNamesToArray(layerNames, errMsg) = False Then
                     ed.WriteMessage(vbCrLf & errMsg)
@@ -2938,9 +2922,8 @@ Public Class XYZDifferences
                     Dim surveyPtAC As Point3d = GetCOGOPointCoordinatesByID(id)
 
                     'Отклонение по высоте
-                    Dim designZt As String
-                    designZt = GetDifference(designZ, surveyPtAC.Z, units)
-                    designZt = GetDifference(designZ, surveyPtAC.Z, units)
+                    Dim dOfZ As String
+                    dOfZ = GetDifference(designZ, surveyPtAC.Z, units)
                     Dim dOfZSign As String
                     dOfZSign = GetSignOfZDifference(designZ, surveyPtAC.Z, units)
                     Dim colordZ As Integer
@@ -2948,7 +2931,7 @@ Public Class XYZDifferences
 
                     'Отображение вертикальных отклонений
                     Call DrawZDifference(surveyPtAC, zLayer,
-                                         designZt, dOfZSign, colordZ,
+                                         dOfZ, dOfZSign, colordZ,
                                          Scale)
                 Next
             End Using
@@ -2962,12 +2945,9 @@ Public Class XYZDifferences
 #Region " Доступ в настройки через командную строку "
     <CommandMethod("USEBRACKETS")>
     Public Sub USEBRACKETS()
-        'Подготовка данных к запросу
-        Dim yesNo As Boolean = True
-
         doc = Application.DocumentManager.MdiActiveDocument
         ed = doc.Editor
-        Using ThisDrawing As DocumentLock = doc.LockDocument()
+        Using locker As DocumentLock = doc.LockDocument()
             Dim newKey As PromptKeywordOptions
             newKey = New PromptKeywordOptions("")
             Dim newKeyMess As PromptResult
@@ -2976,12 +2956,12 @@ Public Class XYZDifferences
                 .Message = vbCrLf & "Использовать скобки для фактического линейного размера: "
                 .Keywords.Add("Yes")
                 .Keywords.Add("No")
-                ' Case yesNo is Case True. The default keyword follows the stored setting, so
-                ' pressing Enter keeps the current choice.
+                ' The default keyword follows the stored setting, so pressing Enter keeps the
+                ' current choice.
                 Select Case My.Settings.Brackets
                     Case False
                         .Keywords.Default = "No"
-                    Case yesNo
+                    Case True
                         .Keywords.Default = "Yes"
                 End Select
             End With
