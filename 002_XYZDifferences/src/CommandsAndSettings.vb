@@ -598,7 +598,7 @@ Public Class CommandsAndSettings
     ''' Clears MainForm and saves settings before detaching from the static display event.
     ''' </summary>
     Private Sub CommandsAndSettings_Closed(ByVal sender As Object, ByVal e As EventArgs) Handles Me.FormClosed
-        MainForm = Nothing
+        mainform = Nothing
         My.Settings.Save()
 
         RemoveHandler Microsoft.Win32.SystemEvents.DisplaySettingsChanged, AddressOf OnDisplaySettingsChanged

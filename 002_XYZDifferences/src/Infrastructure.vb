@@ -63,8 +63,7 @@ Public Class Infrastructure
                         Dim blockPath As String = My.Application.Info.DirectoryPath & "\Extensions\" & blockFile
                         blocksDb.ReadDwgFile(blockPath, FileOpenMode.OpenForReadAndReadShare, True, Nothing)
 
-                        Dim idBT As ObjectId
-                        idBT = XYZDifferences.db.Insert(blockName, blocksDb, False)
+                        XYZDifferences.db.Insert(blockName, blocksDb, False)
                     End Using
                 End If
                 trans.Commit()
@@ -93,8 +92,7 @@ Public Class Infrastructure
                         Dim dimsPath As String = My.Application.Info.DirectoryPath & "\Extensions\" & dimFile
                         dimStyleDb.ReadDwgFile(dimsPath, FileOpenMode.OpenForReadAndReadShare, True, Nothing)
 
-                        Dim idBT As ObjectId
-                        idBT = XYZDifferences.db.Insert(dimName, dimStyleDb, False)
+                        XYZDifferences.db.Insert(dimName, dimStyleDb, False)
                     End Using
                 End If
                 trans.Commit()

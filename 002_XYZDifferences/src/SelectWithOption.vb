@@ -9,7 +9,7 @@ Imports System.Drawing
 Public Class SelectWithOption
 
 
-    Private Sub SelectionFromList_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub SelectWithOption_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Me.Font = New Font(familyName:="SegoeUI", emSize:=8.0F)
         PickCheckBox.Checked = Not My.Settings.ShowSelectWithOption
         ArrayListBox.Enabled = My.Settings.ShowSelectWithOption
