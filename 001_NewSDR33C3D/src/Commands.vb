@@ -106,8 +106,6 @@ Partial Public Class Commands
     <CommandMethod("IMPORTALLTYPESOFPOINTS")>
     Public Sub IMPORTALLTYPESOFPOINTS()
 
-        ' isAll is True and serves as the second Case label below.
-        Dim isAll As Boolean = True
         ' The active document can change between commands, so the Shared fields are set again each
         ' time.
         doc = AcadApp.DocumentManager.MdiActiveDocument
@@ -127,20 +125,20 @@ Partial Public Class Commands
                 Select Case My.Settings.ImportAllTypesOfPoints
                     Case False
                         .Keywords.Default = "Survey"
-                    Case isAll
+                    Case True
                         .Keywords.Default = "All"
                 End Select
             End With
 
-            Dim exportType As PromptResult = ed.GetKeywords(opt)
+            Dim keywordResult As PromptResult = ed.GetKeywords(opt)
 
             ' Результаты выбора.
-            Select Case exportType.Status
+            Select Case keywordResult.Status
                 ' Cancel leaves the setting unchanged. The Save below still runs.
                 Case PromptStatus.Cancel
                     ed.WriteMessage(vbNewLine & "Операция прервана пользователем. ")
                 Case PromptStatus.OK
-                    Select Case exportType.StringResult
+                    Select Case keywordResult.StringResult
                         Case "All"
                             ' In SDRIMPORT, this setting decides whether 08XD and 08KI records are
                             ' imported and whether the survey group gets the " - Съёмка" suffix.
@@ -221,7 +219,7 @@ Partial Public Class Commands
 
         ' Отобразить диалоговое окно.
         If result = System.Windows.Forms.DialogResult.OK Then
-            filename = openFileDialog.Filename.ToString()
+            filename = openFileDialog.Filename
         Else
             ed.WriteMessage(vbNewLine & "Прервано. ")
             Return
@@ -779,9 +777,6 @@ nextStringInFile:
 
         Dim ptNumbers As List(Of UInteger) = Nothing
 
-        ' Диапазон номеров групп точки COGO в чертеже.
-        Dim digitValue As UInteger = 0
-
         Try
             ' Блокировка документа.
             Using docLock As DocumentLock = doc.LockDocument()
@@ -1203,15 +1198,15 @@ nextStringInFile:
         ' Сохранение данных файла.
         Dim filename As String = My.Settings.ExportFromCivil3DPath
         ' The dialog opens on the path of the last export.
-        Dim openFileDialog As New Autodesk.AutoCAD.Windows.SaveFileDialog("Сохранить", filename, "sdr", "", 0)
-        Dim result As System.Windows.Forms.DialogResult = openFileDialog.ShowDialog()
+        Dim saveFileDialog As New Autodesk.AutoCAD.Windows.SaveFileDialog("Сохранить", filename, "sdr", "", 0)
+        Dim result As System.Windows.Forms.DialogResult = saveFileDialog.ShowDialog()
 
         ' Форматирование даты.
         ' Устанновка культуры.
-        Dim la As CultureInfo = CultureInfo.CreateSpecificCulture("en-US")
+        Dim culture As CultureInfo = CultureInfo.CreateSpecificCulture("en-US")
         ' CreateSpecificCulture gives a new writable culture, so changing its month names affects
         ' only this formatting.
-        Dim dtfi As DateTimeFormatInfo = la.DateTimeFormat
+        Dim dtfi As DateTimeFormatInfo = culture.DateTimeFormat
 
         ' Настройка свойств культуры - имён месяцев.
         dtfi.AbbreviatedMonthNames = New String(12) {"JAN", "FEB", "MAR", "APR", "MAY", "JUN", "JUL", "AUG", "SEP", "OCT", "NOV", "DEC", ""}
@@ -1225,7 +1220,7 @@ nextStringInFile:
         If result = System.Windows.Forms.DialogResult.OK Then
 
             ' Сохранение пути к файлу в настройках.
-            filename = openFileDialog.Filename.ToString()
+            filename = saveFileDialog.Filename
             ' The path is remembered only after OK. Cancel returns after the points were already
             ' read, and no file is written.
             My.Settings.ExportFromCivil3DPath = filename
