@@ -36,16 +36,16 @@ Namespace OctreeSearch
         Private ReadOnly minSize As Double
         Private ReadOnly maxDepth As Integer
 
-        ''' <param name="top">Largest X.</param>
-        ''' <param name="left">Smallest X.</param>
-        ''' <param name="right">Largest Y.</param>
-        ''' <param name="bottom">Smallest Y.</param>
+        ''' <param name="xMax">Largest X.</param>
+        ''' <param name="xMin">Smallest X.</param>
+        ''' <param name="yMax">Largest Y.</param>
+        ''' <param name="yMin">Smallest Y.</param>
         ''' <param name="fragment">Smallest cell size; cells are not split below it.</param>
         ''' <param name="level">Deepest level; -1 for no limit but the cell size.</param>
         ''' <param name="capacity">Expected number of points.</param>
-        Public Sub New(top As Single, left As Single, right As Single, bottom As Single, fragment As Single, level As Single, capacity As Integer)
-            Dim x0 As Double = Math.Min(left, top), x1 As Double = Math.Max(left, top)
-            Dim y0 As Double = Math.Min(bottom, right), y1 As Double = Math.Max(bottom, right)
+        Public Sub New(xMax As Single, xMin As Single, yMax As Single, yMin As Single, fragment As Single, level As Single, capacity As Integer)
+            Dim x0 As Double = Math.Min(xMin, xMax), x1 As Double = Math.Max(xMin, xMax)
+            Dim y0 As Double = Math.Min(yMin, yMax), y1 As Double = Math.Max(yMin, yMax)
             If Double.IsInfinity(x1 - x0) OrElse Double.IsInfinity(y1 - y0) OrElse Double.IsNaN(x1 - x0) OrElse Double.IsNaN(y1 - y0) Then
                 x0 = 0 : x1 = 1 : y0 = 0 : y1 = 1
             End If
